@@ -1,0 +1,3 @@
+Public MustInherit Class abstractClass : Inherits CommonFiles.MailComponent
+
+End Class
