@@ -539,11 +539,11 @@ Public Class clsItemSetup_Add
             Dim strInventoryStatus As String = ""
             If _inventoryStatus <> -1000 Then
                 If _inventoryStatus = 1 Then
-                    strInventoryStatus = " AND itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) >= 10  "
+                    strInventoryStatus = " AND (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) >= 10  "
                 ElseIf _inventoryStatus = 2 Then
-                    strInventoryStatus = " AND itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) >= 5 AND (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) < 10 "
+                    strInventoryStatus = " AND (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) >= 5 AND (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) < 10 "
                 ElseIf _inventoryStatus = 3 Then
-                    strInventoryStatus = " AND itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) < 5 "
+                    strInventoryStatus = " AND (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) < 5 "
                 End If
             End If
             ds = RunSPReturnDataSet("Stock_Available_Report", New SqlParameter() {New SqlParameter("@StartDate", Trim(_FromDate1)), New SqlParameter("@EndDate", Trim(_ToDate1)), New SqlParameter("@finYearId", Trim(CStr(finYrId))), New SqlParameter("@ProdName", _productName1), New SqlParameter("@strInventoryStatus", strInventoryStatus)})

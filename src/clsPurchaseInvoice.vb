@@ -175,10 +175,11 @@ Public Class clsPurchaseInvoice : Inherits CommonFiles.MasterPopulate
     Public Function Check_Data() As Boolean
         Dim i, j As Integer
         j = 0
-        ' Rows are fixed at five, and the names drpItem_1 to drpItem_5 must match the page. A
-        ' missing field reads as Nothing, which differs from "0" and is counted.
+        ' Rows are fixed at five, and the names drpItem_1 to drpItem_5 must match the page. Rows
+        ' whose item is "0" (no product) are counted; a missing field reads as Nothing, which
+        ' differs from "0", so it counts as chosen.
         For i = 1 To 5
-            If Request.Form("drpItem_" & i) <> "0" Then
+            If Request.Form("drpItem_" & i) = "0" Then
                 j = j + 1
             End If
         Next i
