@@ -17,6 +17,12 @@ Public Class MailComponent
         Using message As New MailMessage(MailFrom, MailTo, MailSubject, MailBody)
             If MailCc <> "" Then message.CC.Add(MailCc)
             Using client As New SmtpClient()
+                ' Mono's SmtpClient reads the host but not the delivery method of the config.
+                Dim settings = CType(Configuration.ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
+                If settings IsNot Nothing AndAlso settings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                    client.DeliveryMethod = settings.DeliveryMethod
+                    client.PickupDirectoryLocation = settings.SpecifiedPickupDirectory.PickupDirectoryLocation
+                End If
                 client.Send(message)
             End Using
         End Using

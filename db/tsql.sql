@@ -14,6 +14,8 @@ CREATE OR REPLACE FUNCTION tsql.isnull(a text, b text) RETURNS text
 CREATE OR REPLACE FUNCTION tsql.isnull(a text, b integer) RETURNS text
     LANGUAGE sql IMMUTABLE AS 'SELECT coalesce(a, b::text)';
 -- A number with a string, as in ISNULL(x, '0') or ISNULL(x, ''): SQL Server reads '' as 0.
+CREATE OR REPLACE FUNCTION tsql.isnull(a smallint, b text) RETURNS smallint
+    LANGUAGE sql IMMUTABLE AS 'SELECT coalesce(a, coalesce(nullif(trim(b), ''''), ''0'')::smallint)';
 CREATE OR REPLACE FUNCTION tsql.isnull(a integer, b text) RETURNS integer
     LANGUAGE sql IMMUTABLE AS 'SELECT coalesce(a, coalesce(nullif(trim(b), ''''), ''0'')::integer)';
 CREATE OR REPLACE FUNCTION tsql.isnull(a bigint, b text) RETURNS bigint
@@ -23,12 +25,16 @@ CREATE OR REPLACE FUNCTION tsql.isnull(a numeric, b text) RETURNS numeric
 
 -- RIGHT(n, k) and LEFT(n, k) on numbers (SQL Server converts the number to text first),
 -- as in RIGHT(Asa_iDocDt, 2) with Asa_iDocDt an integer YYYYMMDD. Text uses pg_catalog's.
+CREATE OR REPLACE FUNCTION tsql.right(a smallint, n integer) RETURNS text
+    LANGUAGE sql IMMUTABLE AS 'SELECT pg_catalog.right(a::text, n)';
 CREATE OR REPLACE FUNCTION tsql.right(a integer, n integer) RETURNS text
     LANGUAGE sql IMMUTABLE AS 'SELECT pg_catalog.right(a::text, n)';
 CREATE OR REPLACE FUNCTION tsql.right(a bigint, n integer) RETURNS text
     LANGUAGE sql IMMUTABLE AS 'SELECT pg_catalog.right(a::text, n)';
 CREATE OR REPLACE FUNCTION tsql.right(a numeric, n integer) RETURNS text
     LANGUAGE sql IMMUTABLE AS 'SELECT pg_catalog.right(a::text, n)';
+CREATE OR REPLACE FUNCTION tsql.left(a smallint, n integer) RETURNS text
+    LANGUAGE sql IMMUTABLE AS 'SELECT pg_catalog.left(a::text, n)';
 CREATE OR REPLACE FUNCTION tsql.left(a integer, n integer) RETURNS text
     LANGUAGE sql IMMUTABLE AS 'SELECT pg_catalog.left(a::text, n)';
 CREATE OR REPLACE FUNCTION tsql.left(a bigint, n integer) RETURNS text

@@ -1,6 +1,7 @@
 #!/usr/bin/env bash
 # Starts or stops what the tests and the example talk to: a scratch PostgreSQL server (loopback
 # only) loaded with the project's database code, and the SQL Server stand-in in front of it.
+# start first installs what is missing and builds the stand-in.
 #   scripts/services.sh start | stop
 # Settings: OACS_PG_PORT (55432), OACS_TDS_PORT (11433), OACS_RUN (scratch folder, /tmp/oacs-run).
 set -euo pipefail
@@ -27,17 +28,17 @@ wait_port() {
 
 start() {
     stop
+    "$root/scripts/install.sh"
+    dotnet build "$root/stubs/TdsServer/TdsServer.vbproj" -c Release -nologo -v q -clp:ErrorsOnly
     rm -rf "$run"; mkdir -p "$run"; chmod 777 "$run"
     as_postgres "'$pgbin/initdb' -D '$run/pg' -U postgres -A trust" >/dev/null
     as_postgres "'$pgbin/pg_ctl' -D '$run/pg' -l '$run/pg.log' -w -o \"-h 127.0.0.1 -p $OACS_PG_PORT -k '$run'\" start" >/dev/null
     psql_run -d postgres -c "CREATE DATABASE oacs_server"
     psql_run -d oacs_server -f "$root/db/tsql.sql" -f "$root/db/main/main.sql"
-    # The company database's scripts, one row in each of the main database's script tables.
+    # The company database's scripts, one row each in the main database's script tables (it has no triggers or views).
     psql_run -d oacs_server <<SQL
 \set script \`cat "$root/db/company/tables.sql"\`
 INSERT INTO oacs.OACS_SCRIPTTABE (Table_Script) VALUES (:'script');
-\set script \`cat "$root/db/company/views.sql"\`
-INSERT INTO oacs.OACS_VIEW_SCRIPT_TABLE (View_ViewScript) VALUES (:'script');
 \set script \`cat "$root/db/company/functions.sql"\`
 INSERT INTO oacs.OACS_FUNCTION_SCRIPT_TABALE (Udf_Function) VALUES (:'script');
 \set script \`cat "$root"/db/company/procedures-*.sql\`

@@ -5,8 +5,7 @@
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 "$root/scripts/install.sh"
-dotnet build "$root/tests/Tests.vbproj" -nologo -v q
-dotnet build "$root/stubs/TdsServer/TdsServer.vbproj" -c Release -nologo -v q
+dotnet build "$root/tests/Tests.vbproj" -nologo -v q -clp:ErrorsOnly
 trap '"$root/scripts/services.sh" stop' EXIT
 "$root/scripts/services.sh" start
 runner=$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: *//')/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe

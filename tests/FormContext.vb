@@ -5,11 +5,33 @@ Imports System.Web.SessionState
 ''' <summary>
 ''' Gives a test an HttpContext.Current as a page has it: posted form fields and a session.
 ''' </summary>
+<Assembly: TestFramework("Tests.HostedTestFramework", "Tests")>
+
+Public Class HostedTestFramework
+    Inherits Sdk.XunitTestFramework
+
+    Public Sub New(ByVal messageSink As Abstractions.IMessageSink)
+        MyBase.New(messageSink)
+        FormContext.Host()
+    End Sub
+End Class
+
 Public Class FormContext
     Inherits HttpWorkerRequest
 
     Private ReadOnly body As Byte()
     Public ReadOnly Output As New StringBuilder
+
+    ''' <summary>
+    ''' Makes the test domain the web application's host: Page's constructor maps paths against
+    ''' it, and System.Web then reads the application folder's web.config. It must run before any
+    ''' page is built, so HostedTestFramework calls it as the test assembly loads.
+    ''' </summary>
+    Public Shared Sub Host()
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+        AppDomain.CurrentDomain.SetData(".:!MonoAspNetHostedApp!:.", "yes")
+    End Sub
 
     Private Sub New(ByVal form As String)
         body = Encoding.UTF8.GetBytes(form)
@@ -29,6 +51,18 @@ Public Class FormContext
 
     Public Overrides Function GetUriPath() As String
         Return "/page.aspx"
+    End Function
+    Public Overrides Function GetFilePath() As String
+        Return "/page.aspx"
+    End Function
+    Public Overrides Function GetAppPath() As String
+        Return "/"
+    End Function
+    Public Overrides Function GetAppPathTranslated() As String
+        Return AppDomain.CurrentDomain.BaseDirectory
+    End Function
+    Public Overrides Function MapPath(ByVal virtualPath As String) As String
+        Return IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, virtualPath.TrimStart("/"c))
     End Function
     Public Overrides Function GetQueryString() As String
         Return ""

@@ -19,15 +19,15 @@ CREATE TABLE OACS_CompanyInformation (
     City                  varchar(50),
     PostalCode            varchar(20),
     IncorporationNo       varchar(30),
-    DateOfIncorporation   varchar(10),
+    DateOfIncorporation   varchar(20),
     CorporationTaxRef     varchar(30),
     PayeDisrictRef        varchar(30),
     AccountingRef         varchar(30),
-    CompanyLogo           varchar(200),
+    CompanyLogo           varchar(500),
     VATRegistrationNo     varchar(30),
     VATPhoneNo            varchar(30),
-    FinancialYear         varchar(10),          -- dd/mm/yyyy
-    FinancialYear_EndDate varchar(10),          -- dd/mm/yyyy
+    FinancialYear         varchar(20),          -- dd/mm/yyyy
+    FinancialYear_EndDate varchar(20),          -- dd/mm/yyyy
     TamplateID            integer,
     ConcernType           integer,
     InvoiceSuffix         varchar(20),
