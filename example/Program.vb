@@ -19,6 +19,9 @@ End Class
 ''' </summary>
 Module Program
     Sub Main()
+        ' The program hosts the pages: System.Web maps paths against this folder and reads Example.exe.config.
+        AppDomain.CurrentDomain.SetData(".appVPath", "/")
+        AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
         Dim page As New RegistrationPage
         Dim context As New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(Console.Out))
         SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("example", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))

@@ -4,7 +4,7 @@
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 "$root/scripts/install.sh"
-dotnet build "$root/example/Example.vbproj" -nologo -v q -clp:ErrorsOnly
+dotnet build "$root/example/Example.vbproj" -nologo -v q -clp:"ErrorsOnly;NoSummary"
 trap '"$root/scripts/services.sh" stop' EXIT
 "$root/scripts/services.sh" start
 cd "$root/example/bin/Debug/net48"

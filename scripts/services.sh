@@ -29,7 +29,7 @@ wait_port() {
 start() {
     stop
     "$root/scripts/install.sh"
-    dotnet build "$root/stubs/TdsServer/TdsServer.vbproj" -c Release -nologo -v q -clp:ErrorsOnly
+    dotnet build "$root/stubs/TdsServer/TdsServer.vbproj" -c Release -nologo -v q -clp:"ErrorsOnly;NoSummary"
     rm -rf "$run"; mkdir -p "$run"; chmod 777 "$run"
     as_postgres "'$pgbin/initdb' -D '$run/pg' -U postgres -A trust" >/dev/null
     as_postgres "'$pgbin/pg_ctl' -D '$run/pg' -l '$run/pg.log' -w -o \"-h 127.0.0.1 -p $OACS_PG_PORT -k '$run'\" start" >/dev/null

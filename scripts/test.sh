@@ -5,7 +5,7 @@
 set -euo pipefail
 root=$(cd "$(dirname "$0")/.." && pwd)
 "$root/scripts/install.sh"
-dotnet build "$root/tests/Tests.vbproj" -nologo -v q -clp:ErrorsOnly
+dotnet build "$root/tests/Tests.vbproj" -nologo -v q -clp:"ErrorsOnly;NoSummary"
 trap '"$root/scripts/services.sh" stop' EXIT
 "$root/scripts/services.sh" start
 runner=$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: *//')/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe
