@@ -184,7 +184,7 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
             dsProduct = New DataSet
             ' STK_VAL subtracts the minimum quantity only when it does not exceed purchased minus
             ' sold. For example, opening 10, purchased 50, sold 20 and minimum 5: 5 <= 30, so
-            ' STK_VAL is 60 - 5 = 55. The test uses ISNULL but the value does not, so a NULL
+            ' STK_VAL is 40 - 5 = 35. The test uses ISNULL but the value does not, so a NULL
             ' quantity there gives a NULL STK_VAL. Items whose sale unit has no UNITMASTER row are
             ' left out.
             strsql = "SELECT I.itmmst_nItemCode, I.itmmst_dSaleRate,U.UnitName, case when itmmst_dMinQty <= (isnull(itmmst_dTotPurQty,0)-isnull(itmmst_dTotSalesQty,0)) then convert(varchar,(itmmst_dOpnBalQty+itmmst_dTotPurQty-itmmst_dTotSalesQty)-itmmst_dMinQty) else convert(varchar,(itmmst_dOpnBalQty+itmmst_dTotPurQty-itmmst_dTotSalesQty)) end as STK_VAL FROM ITMMST I,UNITMASTER U WHERE I.itmmst_sSaleUnit=U.UnitId   and I.itmmst_nFinYearNoFk = " & _i_finYearId
