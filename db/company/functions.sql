@@ -4,38 +4,88 @@
 -- company schema when a page calls a company procedure.
 -- Dates are YYYYMMDD integers; a ledger's balance is "debit positive".
 
--- fn_date8: a date as sent by pages or procedures - dd/mm/yyyy, d/m/yyyy, YYYYMMDD or
--- yyyy-mm-dd - as a YYYYMMDD integer; NULL when empty or not a date of those forms.
-CREATE OR REPLACE FUNCTION fn_date8(_value text)
-RETURNS integer LANGUAGE plpgsql IMMUTABLE AS $$
+-- fn_num: a number sent as text; '' / NULL / not a number -> _default; '1050,5' (comma decimal)
+-- -> 1050.5; '1,050.50' (thousands separators) -> 1050.50.
+CREATE OR REPLACE FUNCTION fn_num(_s text, _default numeric DEFAULT 0) RETURNS numeric
+LANGUAGE plpgsql IMMUTABLE AS $$
 DECLARE
-    v text := trim(_value);
+    s text := replace(btrim(coalesce(_s, '')), ' ', '');
 BEGIN
-    IF v ~ '^[0-9]{8}$' THEN
-        RETURN to_char(to_date(v, 'YYYYMMDD'), 'YYYYMMDD')::integer;
-    ELSIF v ~ '^[0-9]{1,2}/[0-9]{1,2}/[0-9]{4}$' THEN
-        RETURN to_char(to_date(v, 'DD/MM/YYYY'), 'YYYYMMDD')::integer;
-    ELSIF v ~ '^[0-9]{4}-[0-9]{1,2}-[0-9]{1,2}' THEN
-        RETURN to_char(to_date(left(v, 10), 'YYYY-MM-DD'), 'YYYYMMDD')::integer;
+    IF s = '' THEN RETURN _default; END IF;
+    IF position(',' in s) > 0 THEN
+        IF position('.' in s) > 0 THEN
+            s := replace(s, ',', '');
+        ELSE
+            s := replace(s, ',', '.');
+        END IF;
     END IF;
-    RETURN NULL;
-EXCEPTION WHEN others THEN
-    RETURN NULL;
-END $$;
-
--- fn_monthend8: the month end (YYYYMMDD) of a YYYYMMDD date, as ACCBAL rows carry it.
-CREATE OR REPLACE FUNCTION fn_monthend8(_date8 integer)
-RETURNS integer LANGUAGE sql IMMUTABLE AS $$
-    SELECT to_char(date_trunc('month', to_date(_date8::text, 'YYYYMMDD')) + interval '1 month - 1 day',
-                   'YYYYMMDD')::integer;
+    IF s !~ '^[+-]?([0-9]+([.][0-9]*)?|[.][0-9]+)([eE][+-]?[0-9]+)?$' THEN
+        RETURN _default;
+    END IF;
+    RETURN s::numeric;
+END;
 $$;
 
--- fn_num: a number sent as text ('10', '12.50', '', NULL, '-1000') as numeric; '' or a value
--- that is not a number gives _default.
-CREATE OR REPLACE FUNCTION fn_num(_value text, _default numeric DEFAULT 0)
-RETURNS numeric LANGUAGE sql IMMUTABLE AS $$
-    SELECT CASE WHEN trim(_value) ~ '^[-+]?([0-9]+\.?[0-9]*|\.[0-9]+)$' THEN trim(_value)::numeric
-                ELSE _default END;
+-- fn_int: an integer sent as text; NULL when it is empty or not a number.
+CREATE OR REPLACE FUNCTION fn_int(_s text) RETURNS integer
+LANGUAGE plpgsql IMMUTABLE AS $$
+DECLARE
+    s text := btrim(coalesce(_s, ''));
+BEGIN
+    IF s ~ '^[+-]?[0-9]+$' THEN
+        RETURN s::integer;
+    ELSIF s ~ '^[+-]?[0-9]+[.,]0*$' THEN
+        RETURN round(fn_num(s))::integer;
+    END IF;
+    RETURN NULL;
+END;
+$$;
+
+-- fn_date8: a date sent as text -> YYYYMMDD integer, NULL when it is empty or not a date.
+CREATE OR REPLACE FUNCTION fn_date8(_s text) RETURNS integer
+LANGUAGE plpgsql IMMUTABLE AS $$
+DECLARE
+    s text := btrim(coalesce(_s, ''));
+    d date;
+BEGIN
+    s := split_part(s, ' ', 1);
+    IF s = '' THEN RETURN NULL; END IF;
+    BEGIN
+        IF s ~ '^[0-9]{1,2}[/.-][0-9]{1,2}[/.-][0-9]{4}$' THEN
+            s := translate(s, '.-', '//');
+            d := make_date(split_part(s, '/', 3)::int, split_part(s, '/', 2)::int, split_part(s, '/', 1)::int);
+        ELSIF s ~ '^[0-9]{4}[/-][0-9]{1,2}[/-][0-9]{1,2}' THEN
+            s := translate(s, '-', '/');
+            d := make_date(split_part(s, '/', 1)::int, split_part(s, '/', 2)::int,
+                           substring(split_part(s, '/', 3) from '^[0-9]+')::int);
+        ELSIF s ~ '^[0-9]{8}$' THEN
+            IF substr(s, 1, 4)::int BETWEEN 1900 AND 2999 AND substr(s, 5, 2)::int BETWEEN 1 AND 12
+               AND substr(s, 7, 2)::int BETWEEN 1 AND 31 THEN
+                d := make_date(substr(s, 1, 4)::int, substr(s, 5, 2)::int, substr(s, 7, 2)::int);
+            ELSE
+                d := make_date(substr(s, 5, 4)::int, substr(s, 3, 2)::int, substr(s, 1, 2)::int);
+            END IF;
+        ELSE
+            RETURN NULL;
+        END IF;
+    EXCEPTION WHEN others THEN
+        RETURN NULL;
+    END;
+    RETURN to_char(d, 'YYYYMMDD')::integer;
+END;
+$$;
+
+-- fn_date_text: YYYYMMDD -> dd/mm/yyyy
+CREATE OR REPLACE FUNCTION fn_date_text(_d integer) RETURNS text
+LANGUAGE sql IMMUTABLE AS $$
+    SELECT CASE WHEN _d IS NULL OR _d = 0 THEN NULL
+                ELSE substr(_d::text, 7, 2) || '/' || substr(_d::text, 5, 2) || '/' || substr(_d::text, 1, 4) END
+$$;
+
+-- fn_monthend8: YYYYMMDD -> the YYYYMMDD of its month's last day
+CREATE OR REPLACE FUNCTION fn_monthend8(_d integer) RETURNS integer
+LANGUAGE sql IMMUTABLE AS $$
+    SELECT to_char(date_trunc('month', to_date(_d::text, 'YYYYMMDD')) + interval '1 month - 1 day', 'YYYYMMDD')::integer
 $$;
 
 -- fn_finyearid: the financial year id a caller means: _value when it is a number other than 0,
@@ -104,25 +154,6 @@ BEGIN
         accbal_dTotMonthCr = ACCBAL.accbal_dTotMonthCr + EXCLUDED.accbal_dTotMonthCr;
     RETURN me;
 END $$;
-
--- fn_ledger_balance: ledger _accno's balance in year _finyearid (debit positive): its signed
--- opening balance plus debits less credits of the months up to the month of _todate8
--- (YYYYMMDD; NULL: the whole year).
-CREATE OR REPLACE FUNCTION fn_ledger_balance(_accno integer, _finyearid integer, _todate8 integer DEFAULT NULL)
-RETURNS numeric LANGUAGE sql STABLE AS $$
-    SELECT coalesce((SELECT CASE a.accmst_cCurrBalSign WHEN 'C' THEN -a.accmst_dCurrOpnBal ELSE a.accmst_dCurrOpnBal END
-                     FROM ACCMST a WHERE a.accmst_nAccNo = _accno AND a.accmst_nFinYearNoFk = _finyearid), 0)
-         + coalesce((SELECT sum(b.accbal_dTotMonthDr - b.accbal_dTotMonthCr) FROM ACCBAL b
-                     WHERE b.accbal_nAccNo = _accno AND b.accbal_nFinYearNoFk = _finyearid
-                       AND (_todate8 IS NULL OR b.accbal_lMonthEndDt <= fn_monthend8(_todate8))), 0);
-$$;
-
--- fn_level: the level a new account under parent _grpno gets (parent's level + 1; 1 at the root).
-CREATE OR REPLACE FUNCTION fn_level(_grpno integer, _finyearid integer)
-RETURNS integer LANGUAGE sql STABLE AS $$
-    SELECT coalesce((SELECT accmst_nLevelNo FROM ACCMST
-                     WHERE accmst_nAccNo = _grpno AND accmst_nFinYearNoFk = _finyearid), 0) + 1;
-$$;
 
 -- fn_ledger_type: the ledger type letter (B, M, C, S, D) for what a page sends: a LadgerID of
 -- LedgerTypeMaster ('1'..'5') or the letter itself. NULL when empty.

@@ -226,8 +226,6 @@ END $$;
 --               -1 it has sub-accounts
 --               -2 it has postings (POSTNG, open items in AS_AllocateAmount or ACCBAL totals)
 --               -3 it has an opening balance
---               -4 an item uses it as its purchase or sales account
---               -5 a system account (7 Profit and Loss, 82 VAT)
 -- _caseflag (G/A) is accepted for the caller's sake; the account's own flag decides.
 CREATE OR REPLACE FUNCTION AccountDelete(_accid text DEFAULT NULL, _caseflag text DEFAULT NULL,
                                          _finyearid text DEFAULT NULL)
@@ -240,8 +238,6 @@ BEGIN
     SELECT * INTO cur FROM ACCMST WHERE accmst_nAccNo = acc AND accmst_nFinYearNoFk = fy;
     IF NOT FOUND THEN
         RETURN 0;
-    ELSIF acc IN (7, 82) THEN
-        RETURN -5;
     ELSIF EXISTS (SELECT 1 FROM ACCMST WHERE accmst_nGrpNo = acc AND accmst_nFinYearNoFk = fy) THEN
         RETURN -1;
     ELSIF EXISTS (SELECT 1 FROM POSTNG WHERE postng_nAccNo = acc AND postng_nFinYearNoFk = fy)
@@ -251,9 +247,6 @@ BEGIN
         RETURN -2;
     ELSIF cur.accmst_dCurrOpnBal <> 0 THEN
         RETURN -3;
-    ELSIF EXISTS (SELECT 1 FROM ITMMST WHERE itmmst_nFinYearNoFk = fy
-                  AND (itmmst_nPurAccNo = acc OR itmmst_nSaleAccNo = acc)) THEN
-        RETURN -4;
     END IF;
     DELETE FROM ACCBAL WHERE accbal_nAccNo = acc AND accbal_nFinYearNoFk = fy;
     DELETE FROM TRANSNOTES WHERE notes_lDocId = 0 AND notes_lAcctId = acc AND notes_nFinYearIdFk = fy;
@@ -441,45 +434,27 @@ END $$;
 -- ps_User_Info_Add_Update_Delete (clsDataGridEditing): the logins (oacs.aSTormeTor) of this
 -- company database (LgDBName = current_schema(), case-insensitive).
 --   _calltype 1 the ledgers of year _finyrid (accmst_sAccName, accmst_nAccNo), as the grid asks;
---   2 a new login _lgusername with _lgpassword (base64 text, as stored) and _lgcategory (default
---     1 = user); 3 renames login _lgusernamehid to _lgusername (and an employee's UserName);
---   4 deletes login _lgusername, but not the company's last administrator (category 0).
--- A name already used by any login, or deleting the last administrator, raises an error.
+--   3 renames login _lgusernamehid to _lgusername (and an employee's UserName);
+--   4 deletes login _lgusername.
+-- A name already used by any login raises an error (the logins' unique index).
 CREATE OR REPLACE FUNCTION ps_User_Info_Add_Update_Delete(
     _calltype integer DEFAULT NULL, _finyrid text DEFAULT NULL, _lgusername text DEFAULT NULL,
-    _lgusernamehid text DEFAULT NULL, _lgpassword text DEFAULT NULL, _lgcategory integer DEFAULT NULL)
+    _lgusernamehid text DEFAULT NULL)
 RETURNS TABLE (accmst_sAccName varchar, accmst_nAccNo integer) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 DECLARE
     db  text := current_schema();
     nm  text := trim(_lgusername);
-    cmp record;
 BEGIN
     IF _calltype = 1 THEN
         RETURN QUERY SELECT a.accmst_sAccName, a.accmst_nAccNo FROM ACCMST a
             WHERE a.accmst_cAccGrpFlg = 'A' AND a.accmst_nFinYearNoFk = fn_finyearid(_finyrid)
             ORDER BY a.accmst_sAccName;
-        RETURN;
-    END IF;
-    IF _calltype IN (2, 3) AND (coalesce(nm, '') = '' OR EXISTS (
-            SELECT 1 FROM oacs.aSTormeTor l WHERE lower(l.LgUsername) = lower(nm)
-              AND lower(l.LgUsername) <> lower(coalesce(trim(_lgusernamehid), '')))) THEN
-        RAISE EXCEPTION 'login name "%" is empty or already in use', nm;
-    END IF;
-    IF _calltype = 2 THEN
-        SELECT c.CompanyID, c.CmpDBName INTO cmp FROM oacs.OACS_CompanyInformation c WHERE lower(c.CmpDBName) = db;
-        INSERT INTO oacs.aSTormeTor (LgUsername, LgPassword, LgCategory, LgIsActive, LgDBName, LgCmpID)
-        VALUES (nm, _lgpassword, coalesce(_lgcategory, 1), 1, coalesce(cmp.CmpDBName, upper(db)), cmp.CompanyID);
     ELSIF _calltype = 3 THEN
         UPDATE oacs.aSTormeTor l SET LgUsername = nm
         WHERE lower(l.LgUsername) = lower(trim(_lgusernamehid)) AND lower(l.LgDBName) = db;
         UPDATE EMPLOYEE e SET UserName = nm WHERE lower(e.UserName) = lower(trim(_lgusernamehid));
     ELSIF _calltype = 4 THEN
-        IF EXISTS (SELECT 1 FROM oacs.aSTormeTor l WHERE lower(l.LgUsername) = lower(nm)
-                   AND lower(l.LgDBName) = db AND l.LgCategory = 0)
-           AND (SELECT count(*) FROM oacs.aSTormeTor l WHERE lower(l.LgDBName) = db AND l.LgCategory = 0) = 1 THEN
-            RAISE EXCEPTION 'the last administrator login of the company cannot be deleted';
-        END IF;
         DELETE FROM oacs.aSTormeTor l WHERE lower(l.LgUsername) = lower(nm) AND lower(l.LgDBName) = db;
         UPDATE EMPLOYEE e SET UserName = NULL WHERE lower(e.UserName) = lower(nm);
     END IF;

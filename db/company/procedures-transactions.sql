@@ -5,10 +5,10 @@
 -- tsql), so every object here is created unqualified. The main database is reached as oacs.<table>.
 -- The SQL Server stand-in calls a procedure @Name with @_Foo / @Bar as the function lower(name) with
 -- the named arguments _foo / _bar, values as untyped literals: every parameter is text with
--- DEFAULT NULL, and numbers and dates are parsed here (tx_num, tx_int, tx_date).
+-- DEFAULT NULL, and numbers and dates are parsed by functions.sql (fn_num, fn_int, fn_date8).
 --
 -- Conventions shared by the procedures below
---   * Dates: pages send dd/mm/yyyy (reports YYYYMMDD); tx_date reads dd/mm/yyyy, d/m/yyyy,
+--   * Dates: pages send dd/mm/yyyy (reports YYYYMMDD); fn_date8 reads dd/mm/yyyy, d/m/yyyy,
 --     dd-mm-yyyy, yyyy-mm-dd, YYYYMMDD and ddmmyyyy, and everything is stored as YYYYMMDD integers.
 --   * A document is a DOCHDR row (dochdr_sDocSeries = its date as YYYYMMDD, dochdr_nDocNo = its
 --     number within that series and type) and its POSTNG rows (one row per account and sign;
@@ -40,96 +40,12 @@
 -- Helpers (prefix tx_)
 -- ---------------------------------------------------------------------------------------------
 
--- A number sent as text: '' / NULL / garbage -> 0; '1050,5' (comma decimal) -> 1050.5;
--- '1,050.50' (thousands separators) -> 1050.50.
-CREATE OR REPLACE FUNCTION tx_num(_s text) RETURNS numeric
-LANGUAGE plpgsql IMMUTABLE AS $$
-DECLARE
-    s text := replace(btrim(coalesce(_s, '')), ' ', '');
-BEGIN
-    IF s = '' THEN RETURN 0; END IF;
-    IF position(',' in s) > 0 THEN
-        IF position('.' in s) > 0 THEN
-            s := replace(s, ',', '');
-        ELSE
-            s := replace(s, ',', '.');
-        END IF;
-    END IF;
-    IF s !~ '^[+-]?([0-9]+([.][0-9]*)?|[.][0-9]+)([eE][+-]?[0-9]+)?$' THEN
-        RETURN 0;
-    END IF;
-    RETURN s::numeric;
-END;
-$$;
-
--- An integer sent as text; NULL when it is empty or not a number.
-CREATE OR REPLACE FUNCTION tx_int(_s text) RETURNS integer
-LANGUAGE plpgsql IMMUTABLE AS $$
-DECLARE
-    s text := btrim(coalesce(_s, ''));
-BEGIN
-    IF s ~ '^[+-]?[0-9]+$' THEN
-        RETURN s::integer;
-    ELSIF s ~ '^[+-]?[0-9]+[.,]0*$' THEN
-        RETURN round(tx_num(s))::integer;
-    END IF;
-    RETURN NULL;
-END;
-$$;
-
--- A date sent as text -> YYYYMMDD integer, NULL when it is empty or not a date.
-CREATE OR REPLACE FUNCTION tx_date(_s text) RETURNS integer
-LANGUAGE plpgsql IMMUTABLE AS $$
-DECLARE
-    s text := btrim(coalesce(_s, ''));
-    d date;
-BEGIN
-    s := split_part(s, ' ', 1);
-    IF s = '' THEN RETURN NULL; END IF;
-    BEGIN
-        IF s ~ '^[0-9]{1,2}[/.-][0-9]{1,2}[/.-][0-9]{4}$' THEN
-            s := translate(s, '.-', '//');
-            d := make_date(split_part(s, '/', 3)::int, split_part(s, '/', 2)::int, split_part(s, '/', 1)::int);
-        ELSIF s ~ '^[0-9]{4}[/-][0-9]{1,2}[/-][0-9]{1,2}' THEN
-            s := translate(s, '-', '/');
-            d := make_date(split_part(s, '/', 1)::int, split_part(s, '/', 2)::int,
-                           substring(split_part(s, '/', 3) from '^[0-9]+')::int);
-        ELSIF s ~ '^[0-9]{8}$' THEN
-            IF substr(s, 1, 4)::int BETWEEN 1900 AND 2999 AND substr(s, 5, 2)::int BETWEEN 1 AND 12
-               AND substr(s, 7, 2)::int BETWEEN 1 AND 31 THEN
-                d := make_date(substr(s, 1, 4)::int, substr(s, 5, 2)::int, substr(s, 7, 2)::int);
-            ELSE
-                d := make_date(substr(s, 5, 4)::int, substr(s, 3, 2)::int, substr(s, 1, 2)::int);
-            END IF;
-        ELSE
-            RETURN NULL;
-        END IF;
-    EXCEPTION WHEN others THEN
-        RETURN NULL;
-    END;
-    RETURN to_char(d, 'YYYYMMDD')::integer;
-END;
-$$;
-
--- YYYYMMDD -> dd/mm/yyyy
-CREATE OR REPLACE FUNCTION tx_date_text(_d integer) RETURNS text
-LANGUAGE sql IMMUTABLE AS $$
-    SELECT CASE WHEN _d IS NULL OR _d = 0 THEN NULL
-                ELSE substr(_d::text, 7, 2) || '/' || substr(_d::text, 5, 2) || '/' || substr(_d::text, 1, 4) END
-$$;
-
--- YYYYMMDD -> the YYYYMMDD of its month's last day
-CREATE OR REPLACE FUNCTION tx_month_end(_d integer) RETURNS integer
-LANGUAGE sql IMMUTABLE AS $$
-    SELECT to_char(date_trunc('month', to_date(_d::text, 'YYYYMMDD')) + interval '1 month - 1 day', 'YYYYMMDD')::integer
-$$;
-
 -- The financial year: the one sent when it is a positive number, else the FINYEAR row holding the
 -- date, else 1.
 CREATE OR REPLACE FUNCTION tx_fy(_fy text, _dt integer DEFAULT NULL) RETURNS integer
 LANGUAGE plpgsql STABLE AS $$
 DECLARE
-    n integer := tx_int(_fy);
+    n integer := fn_int(_fy);
 BEGIN
     IF n IS NOT NULL AND n > 0 THEN RETURN n; END IF;
     SELECT finyear_nFinYearNo INTO n FROM FINYEAR
@@ -150,26 +66,6 @@ BEGIN
         start_dt := coalesce(_dt / 10000, extract(year FROM current_date)::int) * 10000 + 101;
         end_dt := (start_dt / 10000) * 10000 + 1231;
     END IF;
-END;
-$$;
-
--- Makes sure a ledger has its ACCBAL rows: every month end of the financial year, and the month
--- of _dt.
-CREATE OR REPLACE FUNCTION tx_ensure_accbal(_acc integer, _fy integer, _dt integer DEFAULT NULL) RETURNS void
-LANGUAGE plpgsql AS $$
-DECLARE
-    r record;
-BEGIN
-    SELECT * INTO r FROM tx_fy_range(_fy, _dt);
-    INSERT INTO ACCBAL (accbal_nAccNo, accbal_lMonthEndDt, accbal_dTotMonthDr, accbal_dTotMonthCr, accbal_nFinYearNoFk)
-    SELECT _acc, m, 0, 0, _fy
-      FROM (SELECT to_char(g + interval '1 month - 1 day', 'YYYYMMDD')::integer AS m
-              FROM generate_series(date_trunc('month', to_date(r.start_dt::text, 'YYYYMMDD')),
-                                   date_trunc('month', to_date(r.end_dt::text, 'YYYYMMDD')),
-                                   interval '1 month') AS g
-            UNION
-            SELECT tx_month_end(_dt) WHERE _dt IS NOT NULL) AS months
-    ON CONFLICT DO NOTHING;
 END;
 $$;
 
@@ -196,11 +92,7 @@ BEGIN
         INSERT INTO POSTNG (postng_lDocId, postng_nAccNo, postng_dAmtBase, postng_cAmtSign, postng_nFinYearNoFk)
         VALUES (_doc, _acc, amt, sgn, _fy);
     END IF;
-    PERFORM tx_ensure_accbal(_acc, _fy, _dt);
-    UPDATE ACCBAL
-       SET accbal_dTotMonthDr = accbal_dTotMonthDr + CASE sgn WHEN 'D' THEN amt ELSE 0 END,
-           accbal_dTotMonthCr = accbal_dTotMonthCr + CASE sgn WHEN 'C' THEN amt ELSE 0 END
-     WHERE accbal_nAccNo = _acc AND accbal_lMonthEndDt = tx_month_end(_dt) AND accbal_nFinYearNoFk = _fy;
+    PERFORM fn_accbal_post(_acc, _fy, _dt, amt, sgn);
 END;
 $$;
 
@@ -262,7 +154,7 @@ BEGIN
               WHERE lower(btrim(CmpDBName::text)) = lower($1) ORDER BY CompanyID LIMIT 1'
        INTO suffix, st USING current_schema();
     suffix := coalesce(btrim(suffix), '');
-    start_no := coalesce(nullif(tx_int(st), 0), 1);
+    start_no := coalesce(nullif(fn_int(st), 0), 1);
 END;
 $$;
 
@@ -323,9 +215,9 @@ CREATE OR REPLACE FUNCTION tx_invoice(_kind char, _date text, _party text, _item
 LANGUAGE plpgsql AS $$
 DECLARE
     delim text := coalesce(nullif(_delim, ''), '!!!');
-    dt integer := tx_date(_date);
+    dt integer := fn_date8(_date);
     fy integer;
-    party integer := tx_int(_party);
+    party integer := fn_int(_party);
     ptype char;
     n integer;
     i integer;
@@ -356,22 +248,22 @@ BEGIN
     FOR i IN 1 .. n LOOP
         code_t := btrim(split_part(_items, delim, i));
         CONTINUE WHEN code_t = '' OR code_t = '0';
-        IF tx_int(code_t) IS NULL THEN RETURN 0; END IF;
-        amt := tx_num(split_part(_amounts, delim, i));
+        IF fn_int(code_t) IS NULL THEN RETURN 0; END IF;
+        amt := fn_num(split_part(_amounts, delim, i));
         IF amt = 0 THEN
-            amt := round(tx_num(split_part(_qtys, delim, i)) * tx_num(split_part(_rates, delim, i)), 2);
+            amt := round(fn_num(split_part(_qtys, delim, i)) * fn_num(split_part(_rates, delim, i)), 2);
         END IF;
         total := total + amt;
-        vat_total := vat_total + tx_num(split_part(_vats, delim, i));
+        vat_total := vat_total + fn_num(split_part(_vats, delim, i));
         lines := lines + 1;
     END LOOP;
     n := tx_list_len(_exp_acc, delim);
     FOR i IN 1 .. n LOOP
         code_t := btrim(split_part(_exp_acc, delim, i));
         CONTINUE WHEN code_t = '' OR code_t = '0';
-        IF tx_int(code_t) IS NULL THEN RETURN 0; END IF;
-        total := total + tx_num(split_part(_exp_amt, delim, i));
-        vat_total := vat_total + tx_num(split_part(_exp_vat, delim, i));
+        IF fn_int(code_t) IS NULL THEN RETURN 0; END IF;
+        total := total + fn_num(split_part(_exp_amt, delim, i));
+        vat_total := vat_total + fn_num(split_part(_exp_vat, delim, i));
         lines := lines + 1;
     END LOOP;
     net := round(total + vat_total, 2);
@@ -386,12 +278,12 @@ BEGIN
     FOR i IN 1 .. n LOOP
         code_t := btrim(split_part(_items, delim, i));
         CONTINUE WHEN code_t = '' OR code_t = '0';
-        code := tx_int(code_t);
-        qty := tx_num(split_part(_qtys, delim, i));
-        rate := tx_num(split_part(_rates, delim, i));
-        amt := tx_num(split_part(_amounts, delim, i));
+        code := fn_int(code_t);
+        qty := fn_num(split_part(_qtys, delim, i));
+        rate := fn_num(split_part(_rates, delim, i));
+        amt := fn_num(split_part(_amounts, delim, i));
         IF amt = 0 THEN amt := round(qty * rate, 2); END IF;
-        vat := tx_num(split_part(_vats, delim, i));
+        vat := fn_num(split_part(_vats, delim, i));
         SELECT CASE _kind WHEN 'S' THEN itmmst_nSaleAccNo ELSE itmmst_nPurAccNo END INTO acc
           FROM ITMMST WHERE itmmst_nItemCode = code AND itmmst_nFinYearNoFk = fy;
         IF NOT FOUND THEN
@@ -417,9 +309,9 @@ BEGIN
     FOR i IN 1 .. n LOOP
         code_t := btrim(split_part(_exp_acc, delim, i));
         CONTINUE WHEN code_t = '' OR code_t = '0';
-        acc := tx_int(code_t);
-        amt := tx_num(split_part(_exp_amt, delim, i));
-        vat := tx_num(split_part(_exp_vat, delim, i));
+        acc := fn_int(code_t);
+        amt := fn_num(split_part(_exp_amt, delim, i));
+        vat := fn_num(split_part(_exp_vat, delim, i));
         CONTINUE WHEN amt = 0 AND vat = 0;
         PERFORM tx_post(doc, acc, amt, item_sign, fy, dt);
         INSERT INTO INVDTL (invdtl_lDocId, invdtl_nItemCode, invdtl_dQty, invdtl_dRate, invdtl_dAmount,
@@ -437,7 +329,7 @@ BEGIN
             CASE WHEN ptype IN ('B', 'M') THEN net ELSE 0 END,
             CASE _kind WHEN 'S' THEN 'D' ELSE 'C' END,
             CASE WHEN ptype IN ('B', 'M') THEN 'A' ELSE 'P' END,
-            nullif(btrim(coalesce(_refno, '')), ''), tx_int(_transferid), fy);
+            nullif(btrim(coalesce(_refno, '')), ''), fn_int(_transferid), fy);
     RETURN doc;
 END;
 $$;
@@ -499,10 +391,10 @@ CREATE OR REPLACE FUNCTION BankCashPaymentReceipt(
 RETURNS integer LANGUAGE plpgsql AS $$
 DECLARE
     typ text := upper(btrim(coalesce(_trtype, '')));
-    bank integer := tx_int(_bankacc);
-    other integer := tx_int(_receiptacc);
-    amt numeric := round(tx_num(_amount), 2);
-    dt integer := coalesce(tx_date(_date), tx_date(_curdate));
+    bank integer := fn_int(_bankacc);
+    other integer := fn_int(_receiptacc);
+    amt numeric := round(fn_num(_amount), 2);
+    dt integer := coalesce(fn_date8(_date), fn_date8(_curdate));
     fy integer;
     otype char;
     doc integer;
@@ -559,8 +451,8 @@ CREATE OR REPLACE FUNCTION spBankPmtAllocation(
 RETURNS integer LANGUAGE plpgsql AS $$
 DECLARE
     delim text := coalesce(nullif(_delimiter, ''), '!!!');
-    fy integer := tx_fy(_finyearid, tx_date(_trdate));
-    acc integer := tx_int(_accid);
+    fy integer := tx_fy(_finyearid, fn_date8(_trdate));
+    acc integer := fn_int(_accid);
     pay record;
     itm record;
     n integer;
@@ -576,17 +468,17 @@ BEGIN
     SELECT * INTO pay FROM AS_AllocateAmount
      WHERE Asa_sdoctype IN ('BP', 'BR')
        AND (Asa_sDocSeries = btrim(coalesce(_docseriesid, ''))
-            OR (tx_int(_docseriesid) IS NOT NULL AND Asa_lDocId = tx_int(_docseriesid)))
+            OR (fn_int(_docseriesid) IS NOT NULL AND Asa_lDocId = fn_int(_docseriesid)))
      ORDER BY (Asa_sDocSeries = btrim(coalesce(_docseriesid, ''))) DESC, Asa_nFinYearNoFk DESC, Asa_nId DESC
      LIMIT 1;
 
     n := tx_list_len(_arr_docseries, delim);
-    IF tx_int(_rcnt) IS NOT NULL AND tx_int(_rcnt) >= 0 AND tx_int(_rcnt) < n THEN
-        n := tx_int(_rcnt);
+    IF fn_int(_rcnt) IS NOT NULL AND fn_int(_rcnt) >= 0 AND fn_int(_rcnt) < n THEN
+        n := fn_int(_rcnt);
     END IF;
     FOR i IN 1 .. n LOOP
         series := btrim(split_part(_arr_docseries, delim, i));
-        amt := round(tx_num(split_part(_arr_allocamt, delim, i)), 2);
+        amt := round(fn_num(split_part(_arr_allocamt, delim, i)), 2);
         CONTINUE WHEN series = '' OR amt = 0;
         item_acc := NULL;
         IF acc IS NOT NULL AND EXISTS (SELECT 1 FROM AS_AllocateAmount WHERE Asa_nAccNo = acc AND Asa_sDocSeries = series) THEN
@@ -619,7 +511,7 @@ BEGIN
 
     IF pay.Asa_nId IS NOT NULL THEN
         IF btrim(coalesce(_remainamt, '')) <> '' THEN
-            left_amt := round(tx_num(_remainamt), 2);
+            left_amt := round(fn_num(_remainamt), 2);
         ELSE
             left_amt := pay.Asa_dAmtAllocate - allocated;
         END IF;
@@ -659,7 +551,7 @@ RETURNS integer LANGUAGE plpgsql AS $$
 DECLARE
     s text := coalesce(_sql_string, '');
     typ text := upper(btrim(split_part(coalesce(_sql_string, ''), '|||', 1)));
-    dt integer := tx_date(_currdate);
+    dt integer := fn_date8(_currdate);
     fy integer;
     n integer;
     i integer;
@@ -669,7 +561,7 @@ DECLARE
     amt numeric;
     dr numeric := 0;
     cr numeric := 0;
-    net numeric := round(tx_num(_netamt), 2);
+    net numeric := round(fn_num(_netamt), 2);
     doc integer;
 BEGIN
     IF typ NOT IN ('BT', 'CT', 'JV') OR dt IS NULL THEN RETURN 0; END IF;
@@ -679,9 +571,9 @@ BEGIN
     FOR i IN 2 .. n LOOP
         line := split_part(s, '|||', i);
         CONTINUE WHEN btrim(line) = '';
-        acc := tx_int(split_part(btrim(split_part(line, '!!!', 1)), '#', 1));
+        acc := fn_int(split_part(btrim(split_part(line, '!!!', 1)), '#', 1));
         sgn := upper(btrim(split_part(line, '!!!', 2)));
-        amt := round(tx_num(split_part(line, '!!!', 3)), 2);
+        amt := round(fn_num(split_part(line, '!!!', 3)), 2);
         IF acc IS NULL OR sgn NOT IN ('D', 'C') OR amt <= 0 THEN RETURN 0; END IF;
         IF NOT EXISTS (SELECT 1 FROM ACCMST WHERE accmst_nAccNo = acc AND accmst_nFinYearNoFk = fy
                                               AND accmst_cAccGrpFlg = 'A') THEN
@@ -696,9 +588,9 @@ BEGIN
     FOR i IN 2 .. n LOOP
         line := split_part(s, '|||', i);
         CONTINUE WHEN btrim(line) = '';
-        acc := tx_int(split_part(btrim(split_part(line, '!!!', 1)), '#', 1));
+        acc := fn_int(split_part(btrim(split_part(line, '!!!', 1)), '#', 1));
         sgn := upper(btrim(split_part(line, '!!!', 2)));
-        amt := round(tx_num(split_part(line, '!!!', 3)), 2);
+        amt := round(fn_num(split_part(line, '!!!', 3)), 2);
         PERFORM tx_post(doc, acc, amt, sgn, fy, dt);
         PERFORM tx_note(doc, acc, btrim(array_to_string((string_to_array(line, '!!!'))[4:], '!!!')), fy);
     END LOOP;
@@ -726,12 +618,12 @@ $$;
 --   debit, credit  the posting
 --   balance        the running balance, signed (positive = debit)
 --   balance_side   'Dr' or 'Cr';  balance_abs  its absolute value
+CREATE TYPE tx_ledger_row AS (t_srno integer, doc_id integer, doc_date integer, doc_date_text text,
+    doc_type text, voucher_no text, cheque_no text, particulars text, narration text, debit numeric,
+    credit numeric, balance numeric, balance_side text, balance_abs numeric);
 CREATE OR REPLACE FUNCTION tx_ledger(_acc integer, _from integer, _to integer, _fy integer)
-RETURNS TABLE (t_srno integer, doc_id integer, doc_date integer, doc_date_text text, doc_type text,
-               voucher_no text, cheque_no text, particulars text, narration text, debit numeric,
-               credit numeric, balance numeric, balance_side text, balance_abs numeric)
+RETURNS SETOF tx_ledger_row
 LANGUAGE plpgsql STABLE AS $$
-#variable_conflict use_column
 DECLARE
     opening numeric;
 BEGIN
@@ -742,14 +634,14 @@ BEGIN
                       FROM POSTNG p JOIN DOCHDR h ON h.dochdr_lDocId = p.postng_lDocId
                      WHERE p.postng_nAccNo = _acc AND p.postng_nFinYearNoFk = _fy
                        AND h.dochdr_lDocDt < _from), 0);
-    RETURN QUERY SELECT 1, 0, _from, tx_date_text(_from), 'OB'::text, NULL::text, NULL::text,
+    RETURN QUERY SELECT 1, 0, _from, fn_date_text(_from), 'OB'::text, NULL::text, NULL::text,
                         'Opening Balance'::text, NULL::text,
                         CASE WHEN opening > 0 THEN opening ELSE 0 END,
                         CASE WHEN opening < 0 THEN -opening ELSE 0 END,
                         opening, CASE WHEN opening < 0 THEN 'Cr' ELSE 'Dr' END, abs(opening);
     RETURN QUERY
     SELECT (1 + row_number() OVER w)::integer,
-           h.dochdr_lDocId, h.dochdr_lDocDt, tx_date_text(h.dochdr_lDocDt), h.dochdr_sDocType::text,
+           h.dochdr_lDocId, h.dochdr_lDocDt, fn_date_text(h.dochdr_lDocDt), h.dochdr_sDocType::text,
            tx_voucher_no(h.dochdr_sDocType, h.dochdr_sDocSeries, h.dochdr_nDocNo, h.dochdr_lDocId, h.dochdr_sRefNo),
            h.dochdr_sChequeNo::text,
            coalesce((SELECT string_agg(DISTINCT a.accmst_sAccName, ', ')
@@ -779,9 +671,9 @@ LANGUAGE plpgsql STABLE AS $$
 DECLARE
     r record;
 BEGIN
-    SELECT * INTO r FROM tx_fy_range(_fy, coalesce(tx_date(_from), tx_date(_to)));
-    from_dt := coalesce(tx_date(_from), r.start_dt);
-    to_dt := coalesce(tx_date(_to), r.end_dt);
+    SELECT * INTO r FROM tx_fy_range(_fy, coalesce(fn_date8(_from), fn_date8(_to)));
+    from_dt := coalesce(fn_date8(_from), r.start_dt);
+    to_dt := coalesce(fn_date8(_to), r.end_dt);
 END;
 $$;
 
@@ -790,52 +682,32 @@ $$;
 CREATE OR REPLACE FUNCTION PeriodicAccountLedgerReport(
     _fromdate text DEFAULT NULL, _todate text DEFAULT NULL, _accid text DEFAULT NULL,
     _finstartdate text DEFAULT NULL, _finyearid text DEFAULT NULL)
-RETURNS TABLE (t_srno integer, doc_id integer, doc_date integer, doc_date_text text, doc_type text,
-               voucher_no text, cheque_no text, particulars text, narration text, debit numeric,
-               credit numeric, balance numeric, balance_side text, balance_abs numeric)
+RETURNS SETOF tx_ledger_row
 LANGUAGE plpgsql STABLE AS $$
 DECLARE
-    fy integer := tx_fy(_finyearid, tx_date(_fromdate));
+    fy integer := tx_fy(_finyearid, fn_date8(_fromdate));
     p record;
 BEGIN
     SELECT * INTO p FROM tx_period(_fromdate, _todate, fy);
-    RETURN QUERY SELECT * FROM tx_ledger(coalesce(tx_int(_accid), 0), p.from_dt, p.to_dt, fy);
+    RETURN QUERY SELECT * FROM tx_ledger(coalesce(fn_int(_accid), 0), p.from_dt, p.to_dt, fy);
 END;
 $$;
 
--- clsBankDetails, clsCashStatement: as PeriodicAccountLedgerReport (bank or cash ledger).
+-- clsBankDetails, clsCashStatement: the ledger report of a bank or cash ledger.
 CREATE OR REPLACE FUNCTION PeriodicBankDetailReport(
     _fromdate text DEFAULT NULL, _todate text DEFAULT NULL, _accid text DEFAULT NULL,
     _finstartdate text DEFAULT NULL, _finyearid text DEFAULT NULL)
-RETURNS TABLE (t_srno integer, doc_id integer, doc_date integer, doc_date_text text, doc_type text,
-               voucher_no text, cheque_no text, particulars text, narration text, debit numeric,
-               credit numeric, balance numeric, balance_side text, balance_abs numeric)
-LANGUAGE plpgsql STABLE AS $$
-DECLARE
-    fy integer := tx_fy(_finyearid, tx_date(_fromdate));
-    p record;
-BEGIN
-    SELECT * INTO p FROM tx_period(_fromdate, _todate, fy);
-    RETURN QUERY SELECT * FROM tx_ledger(coalesce(tx_int(_accid), 0), p.from_dt, p.to_dt, fy);
-END;
+RETURNS SETOF tx_ledger_row LANGUAGE sql STABLE AS $$
+    SELECT * FROM PeriodicAccountLedgerReport(_fromdate, _todate, _accid, _finstartdate, _finyearid);
 $$;
 
--- clsVatDetails: @AccId is 82 (the VAT ledger); @_FinStDate not needed. Columns: tx_ledger
--- (the caller sorts by t_srno).
+-- clsVatDetails: the ledger report of @AccId, the VAT ledger 82 (the caller sorts by t_srno);
+-- @_FinStDate not needed.
 CREATE OR REPLACE FUNCTION PeriodicVatReport(
     _fromdate text DEFAULT NULL, _todate text DEFAULT NULL, _accid text DEFAULT NULL,
     _finstdate text DEFAULT NULL, _finyearid text DEFAULT NULL)
-RETURNS TABLE (t_srno integer, doc_id integer, doc_date integer, doc_date_text text, doc_type text,
-               voucher_no text, cheque_no text, particulars text, narration text, debit numeric,
-               credit numeric, balance numeric, balance_side text, balance_abs numeric)
-LANGUAGE plpgsql STABLE AS $$
-DECLARE
-    fy integer := tx_fy(_finyearid, tx_date(_fromdate));
-    p record;
-BEGIN
-    SELECT * INTO p FROM tx_period(_fromdate, _todate, fy);
-    RETURN QUERY SELECT * FROM tx_ledger(coalesce(tx_int(_accid), 82), p.from_dt, p.to_dt, fy);
-END;
+RETURNS SETOF tx_ledger_row LANGUAGE sql STABLE AS $$
+    SELECT * FROM PeriodicAccountLedgerReport(_fromdate, _todate, coalesce(_accid, '82'), _finstdate, _finyearid);
 $$;
 
 -- ClsPending_Invoice_Report: two result sets (two cursors, in this order).
@@ -854,9 +726,9 @@ CREATE OR REPLACE FUNCTION ps_PENDING_INV_REP_PERIODIC(
     _finstdate text DEFAULT NULL, _finyearid text DEFAULT NULL, _accmst_naccno text DEFAULT NULL)
 RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 DECLARE
-    fy integer := tx_fy(_finyearid, tx_date(_fromdate));
+    fy integer := tx_fy(_finyearid, fn_date8(_fromdate));
     typ text := upper(coalesce(nullif(btrim(_doctype), ''), 'S'));
-    acc integer := nullif(tx_int(_accmst_naccno), 0);
+    acc integer := nullif(fn_int(_accmst_naccno), 0);
     p record;
     c1 refcursor;
     c2 refcursor;
@@ -879,7 +751,7 @@ BEGIN
           FROM open_inv
         UNION ALL
         SELECT acc_name, acc_no, 1, inv_dt, doc_id,
-               acc_no::text, inv_no::text, tx_date_text(inv_dt), amount, pending
+               acc_no::text, inv_no::text, fn_date_text(inv_dt), amount, pending
           FROM open_inv
         UNION ALL
         SELECT acc_name, acc_no, 2, 0, 0,
@@ -924,8 +796,8 @@ RETURNS TABLE (t_srno integer, acc_no integer, acc_name text, row_date integer, 
 LANGUAGE plpgsql STABLE AS $$
 #variable_conflict use_column
 DECLARE
-    fy integer := tx_fy(_idfinyearid, coalesce(tx_date(_startdate), tx_date(_docdate)));
-    acc integer := coalesce(tx_int(_accmst_naccno), 0);
+    fy integer := tx_fy(_idfinyearid, coalesce(fn_date8(_startdate), fn_date8(_docdate)));
+    acc integer := coalesce(fn_int(_accmst_naccno), 0);
     nm text;
     p record;
     opening numeric;
@@ -936,14 +808,14 @@ BEGIN
            CASE accmst_cCurrBalSign WHEN 'C' THEN -accmst_dCurrOpnBal ELSE accmst_dCurrOpnBal END
       INTO nm, opening FROM ACCMST WHERE accmst_nAccNo = acc AND accmst_nFinYearNoFk = fy;
     opening := coalesce(opening, 0);
-    IF tx_int(_call_type) = 1 THEN
+    IF fn_int(_call_type) = 1 THEN
         SELECT * INTO p FROM tx_period(_startdate, _enddate, fy);
-        m_from := tx_month_end(p.from_dt);
-        m_to := tx_month_end(p.to_dt);
+        m_from := fn_monthend8(p.from_dt);
+        m_to := fn_monthend8(p.to_dt);
         opening := opening + coalesce((SELECT sum(accbal_dTotMonthDr - accbal_dTotMonthCr) FROM ACCBAL
                                         WHERE accbal_nAccNo = acc AND accbal_nFinYearNoFk = fy
                                           AND accbal_lMonthEndDt < m_from), 0);
-        RETURN QUERY SELECT 1, acc, nm, p.from_dt, tx_date_text(p.from_dt), NULL::integer, 'OB'::text,
+        RETURN QUERY SELECT 1, acc, nm, p.from_dt, fn_date_text(p.from_dt), NULL::integer, 'OB'::text,
                             NULL::text, 'Opening Balance'::text, NULL::text,
                             CASE WHEN opening > 0 THEN opening ELSE 0 END,
                             CASE WHEN opening < 0 THEN -opening ELSE 0 END,
@@ -961,7 +833,7 @@ BEGIN
            AND b.accbal_lMonthEndDt BETWEEN m_from AND m_to
         WINDOW w AS (ORDER BY b.accbal_lMonthEndDt ROWS UNBOUNDED PRECEDING)
          ORDER BY b.accbal_lMonthEndDt;
-    ELSIF tx_int(_call_type) = 2 THEN
+    ELSIF fn_int(_call_type) = 2 THEN
         SELECT * INTO p FROM tx_period(_docdate, coalesce(nullif(btrim(_docdateend), ''), _docdate), fy);
         RETURN QUERY
         SELECT l.t_srno, acc, nm, l.doc_date, l.doc_date_text,
@@ -991,9 +863,9 @@ LANGUAGE plpgsql STABLE AS $$
 DECLARE
     typ text := upper(btrim(coalesce(_doctype, '')));
     ser text := upper(btrim(coalesce(_docseries, '')));
-    id integer := tx_int(_passinvoiceno);
+    id integer := fn_int(_passinvoiceno);
     doc integer;
-    fy integer := tx_int(_finyearid);
+    fy integer := fn_int(_finyearid);
 BEGIN
     IF typ IN ('', '0') THEN typ := NULL; END IF;
     IF fy IS NOT NULL AND fy <= 0 THEN fy := NULL; END IF;
@@ -1015,7 +887,7 @@ BEGIN
                 WHEN 'CR' THEN 'Cash Receipt' WHEN 'BT' THEN 'Bank Contra' WHEN 'CT' THEN 'Cash Contra'
                 WHEN 'JV' THEN 'Journal Voucher' ELSE h.dochdr_sDocType::text END,
            tx_voucher_no(h.dochdr_sDocType, h.dochdr_sDocSeries, h.dochdr_nDocNo, h.dochdr_lDocId, h.dochdr_sRefNo),
-           h.dochdr_lDocDt, tx_date_text(h.dochdr_lDocDt), h.dochdr_sChequeNo::text, h.dochdr_dNetAmt,
+           h.dochdr_lDocDt, fn_date_text(h.dochdr_lDocDt), h.dochdr_sChequeNo::text, h.dochdr_dNetAmt,
            p.postng_nAccNo, a.accmst_sAccName::text, p.postng_cAmtSign::text,
            CASE p.postng_cAmtSign WHEN 'D' THEN p.postng_dAmtBase ELSE 0 END,
            CASE p.postng_cAmtSign WHEN 'C' THEN p.postng_dAmtBase ELSE 0 END,
@@ -1053,8 +925,8 @@ LANGUAGE plpgsql STABLE AS $$
 #variable_conflict use_column
 DECLARE
     inv text := btrim(coalesce(_passinvoiceno, ''));
-    fy integer := tx_int(_finyearid);
-    cid integer := tx_int(_cmp_id);
+    fy integer := fn_int(_finyearid);
+    cid integer := fn_int(_cmp_id);
     doc integer;
     h record;
     cmp record;
@@ -1069,8 +941,8 @@ BEGIN
          WHERE a.Asa_sdoctype = 'S' AND a.Asa_sDocSeries = inv AND (fy IS NULL OR a.Asa_nFinYearNoFk = fy)
          ORDER BY a.Asa_nId DESC LIMIT 1;
     END IF;
-    IF doc IS NULL AND tx_int(inv) IS NOT NULL THEN
-        SELECT d.dochdr_lDocId INTO doc FROM DOCHDR d WHERE d.dochdr_sDocType = 'S' AND d.dochdr_lDocId = tx_int(inv);
+    IF doc IS NULL AND fn_int(inv) IS NOT NULL THEN
+        SELECT d.dochdr_lDocId INTO doc FROM DOCHDR d WHERE d.dochdr_sDocType = 'S' AND d.dochdr_lDocId = fn_int(inv);
     END IF;
     IF doc IS NULL THEN RETURN; END IF;
     SELECT * INTO h FROM DOCHDR d WHERE d.dochdr_lDocId = doc;
@@ -1093,7 +965,7 @@ BEGIN
         SELECT l.*, row_number() OVER (ORDER BY (l.invdtl_nItemCode = 0), l.ctid) AS ln
           FROM INVDTL l WHERE l.invdtl_lDocId = doc)
     SELECT coalesce(cmp.id, cid), coalesce(cmp.name, _companyname), cmp.address, cmp.city, cmp.postal, cmp.vat,
-           doc, h.dochdr_sRefNo::text, h.dochdr_lDocDt, tx_date_text(h.dochdr_lDocDt),
+           doc, h.dochdr_sRefNo::text, h.dochdr_lDocDt, fn_date_text(h.dochdr_lDocDt),
            party, c.accmst_sAccName::text,
            ci.CustomerAddress1::text, ci.CustomerAddress2::text, ci.CustomerCity::text,
            ci.CustomerPostalCode::text, ci.CustomerCountry::text,
@@ -1142,23 +1014,23 @@ RETURNS TABLE (t_srno integer, doc_id integer, doc_date integer, doc_date_text t
 LANGUAGE plpgsql STABLE AS $$
 #variable_conflict use_column
 DECLARE
-    fy integer := tx_fy(_finyearid, tx_date(_fromdate));
-    item integer := coalesce(tx_int(_itemid), 0);
+    fy integer := tx_fy(_finyearid, fn_date8(_fromdate));
+    item integer := coalesce(fn_int(_itemid), 0);
     p record;
     opening integer;
 BEGIN
     SELECT * INTO p FROM tx_period(_fromdate, _todate, fy);
     IF btrim(coalesce(_opstock, '')) <> '' THEN
-        opening := round(tx_num(_opstock))::integer;
+        opening := round(fn_num(_opstock))::integer;
     ELSE
         SELECT itmmst_dOpnBalQty INTO opening FROM ITMMST WHERE itmmst_nItemCode = item AND itmmst_nFinYearNoFk = fy;
     END IF;
     opening := coalesce(opening, 0)
         + coalesce((SELECT sum(m.qty_in - m.qty_out) FROM tx_item_moves(item, fy) m WHERE m.doc_date < p.from_dt), 0)::integer;
-    RETURN QUERY SELECT 1, 0, p.from_dt, tx_date_text(p.from_dt), 'Opening Stock'::text, NULL::text, NULL::text,
+    RETURN QUERY SELECT 1, 0, p.from_dt, fn_date_text(p.from_dt), 'Opening Stock'::text, NULL::text, NULL::text,
                         0, 0, NULL::numeric, NULL::numeric, opening;
     RETURN QUERY
-    SELECT (1 + row_number() OVER w)::integer, m.doc_id, m.doc_date, tx_date_text(m.doc_date),
+    SELECT (1 + row_number() OVER w)::integer, m.doc_id, m.doc_date, fn_date_text(m.doc_date),
            CASE m.doc_type WHEN 'P' THEN 'Purchase' ELSE 'Sale' END, m.invoice_no,
            a.accmst_sAccName::text, m.qty_in, m.qty_out, m.rate, m.amount,
            (opening + sum(m.qty_in - m.qty_out) OVER w)::integer
@@ -1191,8 +1063,8 @@ RETURNS TABLE (itmmst_nItemCode integer, narmst_sItemName text, unitname text, i
                closing_value numeric)
 LANGUAGE plpgsql STABLE AS $$
 DECLARE
-    fy integer := tx_fy(_finyearid, coalesce(tx_date(_startdate), tx_date(_enddate)));
-    whole_year boolean := tx_date(_startdate) IS NULL AND tx_date(_enddate) IS NULL;
+    fy integer := tx_fy(_finyearid, coalesce(fn_date8(_startdate), fn_date8(_enddate)));
+    whole_year boolean := fn_date8(_startdate) IS NULL AND fn_date8(_enddate) IS NULL;
     p record;
     cond text := coalesce(_strinventorystatus, '');
     name_pat text := NULL;
