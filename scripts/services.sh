@@ -34,7 +34,7 @@ start() {
     as_postgres "'$pgbin/initdb' -D '$run/pg' -U postgres -A trust" >/dev/null
     as_postgres "'$pgbin/pg_ctl' -D '$run/pg' -l '$run/pg.log' -w -o \"-h 127.0.0.1 -p $OACS_PG_PORT -k '$run'\" start" >/dev/null
     psql_run -d postgres -c "CREATE DATABASE oacs_server"
-    psql_run -d oacs_server -f "$root/db/tsql.sql" -f "$root/db/main/main.sql"
+    psql_run -d oacs_server -f "$root/stubs/TdsServer/tsql.sql" -f "$root/db/main/main.sql"
     # The company database's scripts, one row each in the main database's script tables (it has no triggers or views).
     psql_run -d oacs_server <<SQL
 \set script \`cat "$root/db/company/tables.sql"\`
