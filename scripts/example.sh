@@ -8,4 +8,4 @@ dotnet build "$root/example/Example.vbproj" -nologo -v q -clp:"ErrorsOnly;NoSumm
 trap '"$root/scripts/services.sh" stop' EXIT
 "$root/scripts/services.sh" start
 cd "$root/example/bin/Debug/net48"
-MONO_IOMAP=all mono Example.exe
+mono Example.exe

@@ -11,7 +11,7 @@ trap '"$root/scripts/services.sh" stop' EXIT
 runner=$(dotnet nuget locals global-packages -l | sed 's/^[^:]*: *//')/xunit.runner.console/2.9.3/tools/net452/xunit.console.exe
 cd "$root/tests/bin/Debug/net48"
 status=0
-MONO_IOMAP=all mono "$runner" Tests.dll -parallel none -xml "${OACS_RUN:-/tmp/oacs-run}/results.xml" "$@" || status=$?
+mono "$runner" Tests.dll -parallel none -xml "${OACS_RUN:-/tmp/oacs-run}/results.xml" "$@" || status=$?
 python3 - "${OACS_RUN:-/tmp/oacs-run}/results.xml" <<'PY' || true
 import sys, xml.etree.ElementTree as ET
 a = ET.parse(sys.argv[1]).getroot().find('assembly')
