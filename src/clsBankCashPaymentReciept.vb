@@ -189,12 +189,12 @@ Public Class clsBankCashPaymentReciept : Inherits CommonFiles.MasterPopulate
                 ElseIf strMonth = "04" Or strMonth = "06" Or strMonth = "09" Or strMonth = "11" Then
                     strEndFinDate = strYear & strMonth & "30"
                 ElseIf strMonth = "01" Or strMonth = "03" Then
-                    strEndFinDate = Int(strYear) + 1 & strMonth & "31"
+                    strEndFinDate = strYear & strMonth & "31"
                 ElseIf strMonth = "02" Then
                     If Int(strYear) Mod 4 = 0 Then
-                        strEndFinDate = Int(strYear) + 1 & strMonth & "29"
+                        strEndFinDate = strYear & strMonth & "29"
                     Else
-                        strEndFinDate = Int(strYear) + 1 & strMonth & "28"
+                        strEndFinDate = strYear & strMonth & "28"
                     End If
                 End If
 

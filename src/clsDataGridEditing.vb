@@ -381,8 +381,7 @@ Public Class clsDataGridEditing
     End Sub
 
     ''' <summary>
-    ''' Renames an existing login (CallType 3, new name plus old name). This uses the CMP edit-index
-    ''' key, not the SALE key the other handlers set.
+    ''' Renames an existing login (CallType 3, new name plus old name).
     ''' </summary>
     Public Sub doUpdateUser(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs)
         Try
@@ -400,7 +399,7 @@ Public Class clsDataGridEditing
                 Exit Sub
             End If
 
-            If Me.checkNull_Int(ViewState("DORROVIA.OACS.ADMIN.CMP.EDITINDEX")) > -1 Then
+            If Me.checkNull_Int(ViewState("DORROVIA.OACS.ADMIN.SALE.EDITINDEX")) > -1 Then
                 If struserName <> "-1" Then
                     RunSP("ps_User_Info_Add_Update_Delete", New SqlParameter("@CallType", 3), New SqlParameter("@LgUsername", strUserNewName), New SqlParameter("@LgUserNameHid", struserName))
                 Else
@@ -409,7 +408,7 @@ Public Class clsDataGridEditing
             End If
             Response.Write("<script> alert('Data updated succesfully');")
             Response.Write("</script>")
-            ViewState.Add("DORROVIA.OACS.ADMIN.CMP.EDITINDEX", "-1")
+            ViewState.Add("DORROVIA.OACS.ADMIN.SALE.EDITINDEX", "-1")
             _dgrid.EditItemIndex = -1
             viewGrid()
 

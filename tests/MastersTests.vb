@@ -20,10 +20,6 @@ Public Class GridPage
         finyrid = 1
     End Sub
 
-    Public Sub SetViewState(key As String, value As Object)
-        ViewState(key) = value
-    End Sub
-
     Public Function Row(index As Integer, Optional command As String = "Update") As DataGridCommandEventArgs
         Return New DataGridCommandEventArgs(dgrid.Items(index), dgrid, New CommandEventArgs(command, Nothing))
     End Function
@@ -131,16 +127,18 @@ Public Class MastersTests
 
     <Fact>
     Public Sub ItemIsSavedFetchedEditedAndDeleted()
-        company.Post("ProductName", "Masters Bolt", "Desc", "Steel bolt", "OpenQty", "10", "OpenVal", "25", "MinQty", "2", "PurRate", "2.5", "PurUnit", "1", "PurAcc", "25", "SalesRate", "4", "SalesUnit", "1", "SalesAcc", "21")
-        Dim item As New clsItemSetup_Add With {.lblWarn = New Label, .productName1 = "Masters Bolt", .productDesc = "Steel bolt", .openingQty = 10, .openingValue = 25, .minQuty = 2, .purchaseRate = 2.5, .purchaseUnit = 1, .purchaseAccount = 25, .SaleRate = 4, .SaleUnit = 1, .SaleAccount = 21}
+        company.Post("ProductName", "Masters Bolt", "Desc", "Steel bolt", "OpenQty", "10", "OpenVal", "25", "MinQty", "2", "PurRate", "2.5", "PurUnit", "0", "PurAcc", "0", "SalesRate", "4", "SalesUnit", "1", "SalesAcc", "21")
+        Dim item As New clsItemSetup_Add With {.lblWarn = New Label, .productName1 = "Masters Bolt", .productDesc = "Steel bolt", .openingQty = 10, .openingValue = 25, .minQuty = 2, .purchaseRate = 2.5, .purchaseUnit = 0, .purchaseAccount = 0, .SaleRate = 4, .SaleUnit = 1, .SaleAccount = 21}
         Dim code = item.SaveData("05/04/2026", Fx.YearStart, Fx.YearEnd, 1), read As New clsItemSetup_Add
         Assert.Equal(1, read.Fetch_Data(code, 1))
-        Assert.Equal("Masters Bolt|Steel bolt|10|25|2|2.5|1|25|4|1|21", ReadTests.Fields(read))
+        Assert.Equal("Masters Bolt|Steel bolt|10|25|2|2.5|0|0|4|1|21", ReadTests.Fields(read))
         item.productName1 = "Masters Nut"
         item.SaleRate = 6
+        item.SaleUnit = 0
+        item.SaleAccount = 0
         Assert.Equal(code, item.SaveDataEdit(code, 1))
-        read.Fetch_Data(code, 1)
-        Assert.Equal("Masters Nut|6", read.productName1 & "|" & read.SaleRate)
+        Assert.Equal(1, read.Fetch_Data(code, 1))
+        Assert.Equal("Masters Nut|6|0|0", read.productName1 & "|" & read.SaleRate & "|" & read.SaleUnit & "|" & read.SaleAccount)
         Dim sold = Sub(qty As Integer) company.Exec("UPDATE ITMMST SET itmmst_dTotSalesQty = @q WHERE itmmst_nItemCode = @c", "@q", qty, "@c", code)
         sold(3)
         Assert.Equal(-2, item.Delete(code, 1))
@@ -213,13 +211,14 @@ Public Class MastersTests
 
         Dim users As New GridPage("SELECT LgId, LgUsername, '', 0, '', 0 FROM oacs.aSTormeTor WHERE LgUsername LIKE 'gridclerk%' ORDER BY 2", "ps_User_Info_Add_Update_Delete")
         Assert.Equal(1, users.viewGrid())
-        users.doEdit(users.dgrid, users.Row(0, "Edit"))
-        users.SetViewState("DORROVIA.OACS.ADMIN.CMP.EDITINDEX", "0")
-        users.Find(Of TextBox)(0, "txtUserName").Text = "gridclerk2"
-        users.doUpdateUser(users.dgrid, users.Row(0))
-        Assert.Equal("gridclerk2", users.Texts())
-        Assert.Equal(company.DbName, Fx.Scalar(Nothing, "SELECT LgDBName FROM aSTormeTor WHERE LgUsername = 'gridclerk2'"))
-        users.doDelete(users.dgrid, New CommandEventArgs("Delete", "gridclerk2"))
+        For Each name In {"gridclerk2", "gridclerk3"}
+            users.doEdit(users.dgrid, users.Row(0, "Edit"))
+            users.Find(Of TextBox)(0, "txtUserName").Text = name
+            users.doUpdateUser(users.dgrid, users.Row(0))
+            Assert.Equal(name, users.Texts())
+        Next
+        Assert.Equal(company.DbName, Fx.Scalar(Nothing, "SELECT LgDBName FROM aSTormeTor WHERE LgUsername = 'gridclerk3'"))
+        users.doDelete(users.dgrid, New CommandEventArgs("Delete", "gridclerk3"))
         Assert.Equal(-1, users.viewGrid())
     End Sub
 
@@ -234,5 +233,12 @@ Public Class MastersTests
             Assert.True(r.Read())
             Assert.Equal("1|PRF01|Ann Clerk|Senior Clerk|1 Road||York|YO1|UK|NI1|TX1|01/01/1990|F|S|24000.00|A|01/04/2026|N|prfclerk", ReadTests.Row(r))
         End Using
+        Dim logins = Function() Fx.Scalar(Nothing, "SELECT string_agg(LgUsername || '/' || coalesce(LgEmployeeId, '-'), ',' ORDER BY LgId) FROM aSTormeTor WHERE LgDBName = @db", "@db", company.DbName)
+        Dim before = logins(), context = company.Post()
+        Dim admin = CStr(Fx.Scalar(Nothing, "SELECT LgUsername FROM aSTormeTor WHERE LgDBName = @db AND LgEmployeeId IS NULL", "@db", company.DbName))
+        Assert.Equal(0, profile.returnResultSaveData(1, "PRF01", "Ann Clerk", "Clerk", "1 Road", "", "Leeds", "LS1", "UK", "NI1", "TX1", "01/01/1990", "F", "S", "20000", "A", "01/04/2026", "N", admin, "x"))
+        context.Response.Flush()
+        Assert.Equal("", CType(CType(context, IServiceProvider).GetService(GetType(Web.HttpWorkerRequest)), FormContext).Output.ToString())
+        Assert.Equal(before, logins())
     End Sub
 End Class

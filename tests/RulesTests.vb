@@ -103,9 +103,9 @@ Public Class RulesTests
         Assert.Equal("20260630", endDate)
         Assert.Equal("15062026", docId)
         payment.Create_CurrDate("10/02/2024", endDate, docId)
-        Assert.Equal("20250229", endDate)
+        Assert.Equal("20240229", endDate)
         payment.Create_CurrDate("10/01/2026", endDate, docId)
-        Assert.Equal("20270131", endDate)
+        Assert.Equal("20260131", endDate)
     End Sub
 
     <Fact>

@@ -259,8 +259,8 @@ END $$;
 
 -- ProductInsert (clsItemSetup_Add.SaveData): a new item in year _finyearid: its name and
 -- description in NARMST, its opening stock, minimum quantity, rates, units and accounts in ITMMST
--- (every value arrives as text; '' and the page's "not set" value -1000 count as 0, units and
--- accounts 0 as none). Quotes doubled by the page are undone.
+-- (every value arrives as text; '' and the page's "not set" value -1000 count as 0; a unit or
+-- account 0, none, is stored as 0). Quotes doubled by the page are undone.
 -- Returns the new item code (max + 1 within the year); 0 when the name is empty or already used.
 CREATE OR REPLACE FUNCTION ProductInsert(
     _item_name text DEFAULT NULL, _description text DEFAULT NULL, _openqty text DEFAULT NULL,
@@ -290,11 +290,11 @@ BEGIN
     VALUES (code,
         fn_num(nullif(trim(_openqty), '-1000'))::integer, fn_num(nullif(trim(_openval), '-1000')),
         fn_num(nullif(trim(_minqty), '-1000'))::integer, fn_num(nullif(trim(_purrate), '-1000')),
-        nullif(fn_num(nullif(trim(_purunit), '-1000'))::integer, 0),
-        nullif(fn_num(nullif(trim(_puracc), '-1000'))::integer, 0),
+        fn_num(nullif(trim(_purunit), '-1000'))::integer,
+        fn_num(nullif(trim(_puracc), '-1000'))::integer,
         fn_num(nullif(trim(_salesrate), '-1000')),
-        nullif(fn_num(nullif(trim(_salesunit), '-1000'))::integer, 0),
-        nullif(fn_num(nullif(trim(_salesacc), '-1000'))::integer, 0),
+        fn_num(nullif(trim(_salesunit), '-1000'))::integer,
+        fn_num(nullif(trim(_salesacc), '-1000'))::integer,
         0, 0, fy);
     RETURN code;
 END $$;
@@ -328,11 +328,11 @@ BEGIN
         itmmst_dOpnBalVal = fn_num(nullif(trim(_openval), '-1000')),
         itmmst_dMinQty    = fn_num(nullif(trim(_minqty), '-1000'))::integer,
         itmmst_dPurRate   = fn_num(nullif(trim(_purrate), '-1000')),
-        itmmst_sPurUnit   = nullif(fn_num(nullif(trim(_purunit), '-1000'))::integer, 0),
-        itmmst_nPurAccNo  = nullif(fn_num(nullif(trim(_puracc), '-1000'))::integer, 0),
+        itmmst_sPurUnit   = fn_num(nullif(trim(_purunit), '-1000'))::integer,
+        itmmst_nPurAccNo  = fn_num(nullif(trim(_puracc), '-1000'))::integer,
         itmmst_dSaleRate  = fn_num(nullif(trim(_salesrate), '-1000')),
-        itmmst_sSaleUnit  = nullif(fn_num(nullif(trim(_salesunit), '-1000'))::integer, 0),
-        itmmst_nSaleAccNo = nullif(fn_num(nullif(trim(_salesacc), '-1000'))::integer, 0)
+        itmmst_sSaleUnit  = fn_num(nullif(trim(_salesunit), '-1000'))::integer,
+        itmmst_nSaleAccNo = fn_num(nullif(trim(_salesacc), '-1000'))::integer
     WHERE itmmst_nItemCode = _itemid AND itmmst_nFinYearNoFk = fy;
     RETURN _itemid;
 END $$;
@@ -513,7 +513,7 @@ BEGIN
         IF FOUND AND NOT (coalesce(usr, '') <> '' AND EXISTS (
                 SELECT 1 FROM oacs.aSTormeTor l WHERE lower(l.LgUsername) = lower(usr)
                   AND NOT (lower(l.LgDBName) = lower(db)
-                           AND (l.LgEmployeeId = id OR lower(l.LgUsername) = lower(coalesce(old, '')))))) THEN
+                           AND (l.LgEmployeeId IS NOT DISTINCT FROM id OR lower(l.LgUsername) = lower(coalesce(old, '')))))) THEN
             UPDATE EMPLOYEE e SET EmployeeName = coalesce(_employeename, e.EmployeeName),
                 Designation = _designation, ResAddress1 = _resaddress1, ResAddress2 = _resaddress2,
                 City = _city, PostalCode = _postalcode, Country = _country, NINumber = _ninumber,
@@ -524,8 +524,8 @@ BEGIN
             IF coalesce(usr, '') <> '' THEN
                 SELECT l.LgId INTO lg FROM oacs.aSTormeTor l
                 WHERE lower(l.LgDBName) = lower(db)
-                  AND (l.LgEmployeeId = id OR lower(l.LgUsername) = lower(coalesce(old, '')))
-                ORDER BY (l.LgEmployeeId = id) DESC LIMIT 1;
+                  AND (l.LgEmployeeId IS NOT DISTINCT FROM id OR lower(l.LgUsername) = lower(coalesce(old, '')))
+                ORDER BY (l.LgEmployeeId IS NOT DISTINCT FROM id) DESC LIMIT 1;
                 IF lg IS NULL THEN
                     INSERT INTO oacs.aSTormeTor (LgUsername, LgPassword, LgCategory, LgIsActive, LgDBName, LgCmpID, LgEmployeeId)
                     VALUES (usr, _userpwd, 1, 1, db, (SELECT c.CompanyID FROM oacs.OACS_CompanyInformation c
