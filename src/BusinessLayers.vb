@@ -87,8 +87,9 @@ Public Class GetRunningTotal
                 Return 0
             End If
         Catch ex As Exception
-            ' After the error text is written, the function falls through and returns 0.
-            Me.Response.Write(ex.ToString)
+            ' The error is traced and the function returns -1.
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
+            Return -1
 
         End Try
     End Function
@@ -289,8 +290,11 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
 
             End If
         Catch ex As Exception
-            lblwarn.Text = ex.ToString & "Server busy, please try after some time"
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
+            lblwarn.Text = "Server busy, please try after some time"
             Return 0
+        Finally
+            If Not dr Is Nothing Then dr.Close()
         End Try
     End Function
 
@@ -338,7 +342,7 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
                 End If
             End If
         Catch ex As Exception
-            Response.Write(ex.ToString)
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
             lblwarn.Text = "Server busy, please try after some time"
             Return 0
         End Try

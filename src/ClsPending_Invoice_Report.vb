@@ -88,7 +88,9 @@ Public Class ClsPending_Invoice_Report : Inherits CommonFiles.MasterPopulate
                 Return 0
             End If
         Catch ex As Exception
-            Current.Response.Write("Exception generateReport - " & ex.ToString)
+            Current.Response.Write("Exception generateReport")
+            System.Diagnostics.Trace.WriteLine("Exception generateReport - " & ex.ToString)
+            Return -1
         End Try
     End Function
 

@@ -44,7 +44,8 @@ Public Class clsBankCashJournal
                                              New SqlClient.SqlParameter("@NetAmt", dblNetAmount), New SqlClient.SqlParameter("@_finYearId", intFinId))
 
         Catch ex As Exception
-            Response.Write("Error in returnResultSaveTranscation" & ex.ToString)
+            Response.Write("Error in returnResultSaveTranscation")
+            System.Diagnostics.Trace.WriteLine("Error in returnResultSaveTranscation " & ex.ToString)
         End Try
 
     End Function
@@ -57,7 +58,8 @@ Public Class clsBankCashJournal
 
 
         Catch ex As Exception
-            Response.Write("Error in returnDSViewVoucher" & ex.ToString)
+            Response.Write("Error in returnDSViewVoucher")
+            System.Diagnostics.Trace.WriteLine("Error in returnDSViewVoucher " & ex.ToString)
         End Try
 
     End Function

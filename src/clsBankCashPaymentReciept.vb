@@ -120,7 +120,8 @@ Public Class clsBankCashPaymentReciept : Inherits CommonFiles.MasterPopulate
             End If
 
         Catch ex As Exception
-            Response.Write("Error in returnFlagPendingInvoice - " & ex.ToString)
+            Response.Write("Error in returnFlagPendingInvoice")
+            System.Diagnostics.Trace.WriteLine("Error in returnFlagPendingInvoice - " & ex.ToString)
         End Try
 
 
@@ -164,7 +165,8 @@ Public Class clsBankCashPaymentReciept : Inherits CommonFiles.MasterPopulate
 
 
         Catch ex As Exception
-            Response.Write("Error in returnCurrentBalance <br>" & ex.ToString)
+            Response.Write("Error in returnCurrentBalance <br>")
+            System.Diagnostics.Trace.WriteLine("Error in returnCurrentBalance " & ex.ToString)
         End Try
 
         Return dblCurrBalance

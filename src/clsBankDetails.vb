@@ -40,7 +40,9 @@ Public Class clsBankDetails : Inherits CommonFiles.MasterPopulate
                 End If
             End If
         Catch ex As Exception
-            HttpContext.Current.Response.Write("Exception generateReport - " & ex.ToString)
+            HttpContext.Current.Response.Write("Exception generateReport")
+            System.Diagnostics.Trace.WriteLine("Exception generateReport - " & ex.ToString)
+            Return -1
         End Try
     End Function
 

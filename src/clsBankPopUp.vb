@@ -62,7 +62,8 @@ Public Class clsBankPopUp : Inherits CommonFiles.MasterPopulate
             dsInvoice = RunSQLReturnDS(sql)
 
         Catch ex As Exception
-            Response.Write("Error in class bank popup ReturnInvoiceDetail <br>" & ex.ToString)
+            Response.Write("Error in class bank popup ReturnInvoiceDetail <br>")
+            System.Diagnostics.Trace.WriteLine("Error in class bank popup ReturnInvoiceDetail " & ex.ToString)
         End Try
 
         Return dsInvoice
@@ -97,7 +98,8 @@ Public Class clsBankPopUp : Inherits CommonFiles.MasterPopulate
                                         New SqlClient.SqlParameter("@_finYearId", strFinYearId))
 
         Catch ex As Exception
-            Response.Write("Error in class bank popup RetunIntSaveData <br>" & ex.ToString)
+            Response.Write("Error in class bank popup RetunIntSaveData <br>")
+            System.Diagnostics.Trace.WriteLine("Error in class bank popup RetunIntSaveData " & ex.ToString)
         End Try
 
         Return intrid

@@ -120,9 +120,11 @@ Public Class clsBuildSearchToViewRecords : Inherits CommonFiles.CommonFunction
                 If _str_InvoiceDate <> "" Or _str_InvoiceDate.Length <> 0 Then
                     strWhere.Append("  Asa_iDocDt =  '" & Replace(_str_InvoiceDate, "'", "''") & "'  AND")
                 End If
-                strWhere.Insert(0, " WHERE ")
-                Dim indexOfAnd As Integer = strWhere.ToString.Length
-                strWhere.Remove((indexOfAnd - 4), 4)
+                If strWhere.Length > 0 Then
+                    strWhere.Insert(0, " WHERE ")
+                    Dim indexOfAnd As Integer = strWhere.ToString.Length
+                    strWhere.Remove((indexOfAnd - 4), 4)
+                End If
                 strSqlQry.Append(_str_searchQuery & " " & strWhere.ToString)
 
                 If _str_OrderBy <> "" Then
@@ -132,7 +134,7 @@ Public Class clsBuildSearchToViewRecords : Inherits CommonFiles.CommonFunction
 
             Return strSqlQry
         Catch ex As Exception
-            Current.Response.Write(ex.ToString)
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
         End Try
     End Function
     Public Function BuildGrid() As Integer
@@ -149,8 +151,8 @@ Public Class clsBuildSearchToViewRecords : Inherits CommonFiles.CommonFunction
                 Return 0
             End If
         Catch ex As Exception
-            Current.Response.Write(ex.ToString)
-            Return 0
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
+            Return -1
         End Try
     End Function
     Public Function DisplayInvoice(ByVal InvoiceNo As String, ByVal CompName As String, ByVal compid As Integer) As DataSet
@@ -161,7 +163,8 @@ Public Class clsBuildSearchToViewRecords : Inherits CommonFiles.CommonFunction
                 Return dsBankPayment
             End If
         Catch ex As Exception
-            Response.Write("At DisplayInvoice" & ex.ToString)
+            Response.Write("At DisplayInvoice")
+            System.Diagnostics.Trace.WriteLine("At DisplayInvoice " & ex.ToString)
         End Try
     End Function
 End Class

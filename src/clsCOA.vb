@@ -21,7 +21,8 @@ Public Class clsCOA : Inherits MasterPopulate
             rdrExist = Nothing
             Return dbExist
         Catch ex As Exception
-            Response.Write("Error in isAlreadyExist <br>" & ex.ToString)
+            Response.Write("Error in isAlreadyExist <br>")
+            System.Diagnostics.Trace.WriteLine("Error in isAlreadyExist " & ex.ToString)
         End Try
     End Function
 #End Region
@@ -56,7 +57,8 @@ Public Class clsCOA : Inherits MasterPopulate
             intResult = RunSPReturnInteger(strProcedureName, New SqlParameter("@accName", strAcctName), New SqlParameter("@accUprName", shortName), New SqlParameter("@accLdrType", strLedgerTye), New SqlParameter("@grpType", strAcctType), New SqlParameter("@grpId", intGroupId), New SqlParameter("@accOpBal", CDbl(strOpeningBal)), New SqlParameter("@crDrSingh", strDrCr), New SqlParameter("@finYear", strFinStartDate), New SqlParameter("@finEndDate", strFinEndDate), New SqlParameter("@caseFlag", strAccFlg), New SqlParameter("@finYearId", strFinId), New SqlParameter("@moreDetailFlag", strMoreInfoFlag), New SqlParameter("@intialName", strIntialName), New SqlParameter("@CustomerAddress1", strAddress1), New SqlParameter("@CustomerAddress2", strAddress2), New SqlParameter("@CustomerCity", strCity), New SqlParameter("@CustomerPostalCode", strPostCode), New SqlParameter("@CustomerCountry", strCountry), New SqlParameter("@CustomerEmail", strEmail), New SqlParameter("@CustomerPhone", strPhoneNo), New SqlParameter("@CustomerFax", strFaxNo), New SqlParameter("@TempId", strTempId), New SqlParameter("@Customer_Contact_Name", strContactName), New SqlParameter("@Customer_Is_Child_Parent", intIsChildParent), New SqlParameter("@Customer_Parrent_Id", strParentId), New SqlParameter("@notes_sNarr_Desc", strNotesDesc))
             Return intResult
         Catch ex As Exception
-            Response.Write("Error in saveAccountInfo <br>" & ex.ToString)
+            Response.Write("Error in saveAccountInfo <br>")
+            System.Diagnostics.Trace.WriteLine("Error in saveAccountInfo " & ex.ToString)
         End Try
     End Function
 
@@ -79,7 +81,8 @@ Public Class clsCOA : Inherits MasterPopulate
             rdrData.Close()
             Return dbExist
         Catch ex As Exception
-            Response.Write("Error in isopen_bal_0 <br>" & ex.ToString)
+            Response.Write("Error in isopen_bal_0 <br>")
+            System.Diagnostics.Trace.WriteLine("Error in isopen_bal_0 " & ex.ToString)
         End Try
     End Function
 #End Region
@@ -98,7 +101,8 @@ Public Class clsCOA : Inherits MasterPopulate
             rdrData.Close()
             Return dbExist
         Catch ex As Exception
-            Response.Write("Error in isParaent <br>" & ex.ToString)
+            Response.Write("Error in isParaent <br>")
+            System.Diagnostics.Trace.WriteLine("Error in isParaent " & ex.ToString)
         End Try
     End Function
 #End Region
@@ -110,7 +114,8 @@ Public Class clsCOA : Inherits MasterPopulate
             intResult = RunSPReturnInteger(strProcedureName, New SqlParameter("@accId", strLedgerId), New SqlParameter("@caseFlag", strAccFlag), New SqlParameter("@finYearId", strFinId))
             Return intResult
         Catch ex As Exception
-            Response.Write("Error in returnResultDeleteAcct <br>" & ex.ToString)
+            Response.Write("Error in returnResultDeleteAcct <br>")
+            System.Diagnostics.Trace.WriteLine("Error in returnResultDeleteAcct " & ex.ToString)
         End Try
     End Function
 
@@ -124,7 +129,10 @@ Public Class clsCOA : Inherits MasterPopulate
                 returnResultDeleteAcctTemp = CInt(dbResult(0))
             End If
         Catch ex As Exception
-            Response.Write("Error in returnResultDeleteAcctTemp <br>" & ex.ToString)
+            Response.Write("Error in returnResultDeleteAcctTemp <br>")
+            System.Diagnostics.Trace.WriteLine("Error in returnResultDeleteAcctTemp " & ex.ToString)
+        Finally
+            If Not dbResult Is Nothing Then dbResult.Close()
         End Try
     End Function
 #End Region
@@ -153,7 +161,8 @@ Public Class clsCOA : Inherits MasterPopulate
             intResult = RunSPReturnInteger(strProcedureName, New SqlParameter("@accId", strAcctId), New SqlParameter("@accName", strAccGrpName), New SqlParameter("@accUprName", shortName), New SqlParameter("@grpId", strGroupId), New SqlParameter("@accLdrType", strAcctType), New SqlParameter("@accOpBal", CDbl(strOpeningBal)), New SqlParameter("@crDrSingh", strDrCr), New SqlParameter("@caseFlag", strGrpAccFlag), New SqlParameter("@finYearId", strFinId), New SqlParameter("@moreDetailFlag", strMoreInfoFlag), New SqlParameter("@intialName", strIntialName), New SqlParameter("@CustomerAddress1", strAddress1), New SqlParameter("@CustomerAddress2", strAddress2), New SqlParameter("@CustomerCity", strCity), New SqlParameter("@CustomerPostalCode", strPostCode), New SqlParameter("@CustomerCountry", strCountry), New SqlParameter("@CustomerEmail", strEmail), New SqlParameter("@CustomerPhone", strPhoneNo), New SqlParameter("@CustomerFax", strFaxNo), New SqlParameter("@Customer_Contact_Name", strContactName), New SqlParameter("@Customer_Is_Child_Parent", intIsChildParent), New SqlParameter("@Customer_Parrent_Id", strParentId), New SqlParameter("@notes_sNarr_Desc", strNotesDesc))
             Return intResult
         Catch ex As Exception
-            Response.Write("Error in returnResultEditAcct <br>" & ex.ToString)
+            Response.Write("Error in returnResultEditAcct <br>")
+            System.Diagnostics.Trace.WriteLine("Error in returnResultEditAcct " & ex.ToString)
         End Try
 
     End Function
@@ -205,6 +214,7 @@ Public Class clsCOA : Inherits MasterPopulate
         If dbLedgerTyp.Read Then
             getLedgerType = dbLedgerTyp.Item("LadgerType")
         End If
+        dbLedgerTyp.Close()
     End Function
     Public Function returnGroupLedgerDetail(ByVal pAccNo As String, ByVal pFinYrId As Integer) As SqlDataReader
         Dim strSQLQuery As String

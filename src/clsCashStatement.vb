@@ -37,7 +37,9 @@ Public Class clsCashStatement : Inherits MasterPopulate
                 End If
             End If
         Catch ex As Exception
-            Current.Response.Write("Exception generateReport - " & ex.ToString)
+            Current.Response.Write("Exception generateReport")
+            System.Diagnostics.Trace.WriteLine("Exception generateReport - " & ex.ToString)
+            Return -1
         End Try
 
     End Function

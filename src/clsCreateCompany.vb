@@ -35,7 +35,8 @@ Public Class clsCreateCompany
             strbPhoneNo = Nothing
 
         Catch err As Exception
-            Response.Write("Error in returnResultSaveData <br>" & err.ToString)
+            Response.Write("Error in returnResultSaveData <br>")
+            System.Diagnostics.Trace.WriteLine("Error in returnResultSaveData " & err.ToString)
         End Try
     End Function
 
@@ -57,7 +58,8 @@ Public Class clsCreateCompany
             " WHERE CompanyID = " & CStr(CLng(cmpId))
             Return RunSQLReturnDR(strsql)
         Catch err As Exception
-            Response.Write("Error in returnCompanyInfo - " & err.ToString)
+            Response.Write("Error in returnCompanyInfo")
+            System.Diagnostics.Trace.WriteLine("Error in returnCompanyInfo - " & err.ToString)
         End Try
     End Function
 
@@ -65,7 +67,8 @@ Public Class clsCreateCompany
         Try
             Return RunSPReturnDataSet("psPersonalInfo", New System.Data.SqlClient.SqlParameter("@CompanyFK", cmpId), New System.Data.SqlClient.SqlParameter("@ManageFlag", ManagingFlag))
         Catch err As Exception
-            Response.Write("Error in returnPersonalInfo - " & err.ToString)
+            Response.Write("Error in returnPersonalInfo")
+            System.Diagnostics.Trace.WriteLine("Error in returnPersonalInfo - " & err.ToString)
         End Try
     End Function
 
@@ -103,7 +106,7 @@ Public Class clsCreateCompany
             End If
             rs1.Close()
         Catch ex As Exception
-            CreateNewDB = False
+            Return False
         End Try
 
         Try
@@ -190,10 +193,11 @@ Public Class clsCreateCompany
                 Try
 
                     Dim rsGeneratePassword As SqlDataReader
+                    Dim strPassword As String = System.Web.Security.Membership.GeneratePassword(8, 0)
                     rsGeneratePassword = RunSPReturnDR("CompanyGeneratePassword", New System.Data.SqlClient.SqlParameter("@_CmpID", cmpId), New System.Data.SqlClient.SqlParameter("@_CmpName", strnewDBName))
                     If rsGeneratePassword.Read Then
                         RunSQL("INSERT INTO aSTormeTor (LgUsername, LgPassword, LgCategory, LgIsActive, LgDBName, LgCmpID)" & _
-                    " VALUES ('" & myTrim(rsGeneratePassword(1)) & "', '" & EncodeBase64("admin") & "', 0, 1, '" & strnewDBName & "'," & cmpId & ")")
+                    " VALUES ('" & myTrim(rsGeneratePassword(1)) & "', '" & EncodeBase64(strPassword) & "', 0, 1, '" & strnewDBName & "'," & cmpId & ")")
 
 
                         '***************************************************************************
@@ -205,9 +209,10 @@ Public Class clsCreateCompany
                         Mail.MailTo = myTrim(rsGeneratePassword(0))
                         Mail.MailCc = "accounts@mailhost.example"
                         Mail.MailSubject = "UserID-Password"
-                        Mail.MailBody = "Your Userid - " & myTrim(rsGeneratePassword(1)) & " & Password is- admin"
+                        Mail.MailBody = "Your Userid - " & myTrim(rsGeneratePassword(1)) & " & Password is- " & strPassword
                         Mail.SendMail()
                     End If
+                    rsGeneratePassword.Close()
                 Catch ex As Exception
                     CreateNewDB = True
                 End Try
@@ -219,7 +224,8 @@ Public Class clsCreateCompany
 
         Catch ex As Exception
             CreateNewDB = False
-            Response.Write(ex.ToString)
+            Session("DORROVIA.OACS.DBNAME") = "OACS"
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
         End Try
 
     End Function
@@ -269,7 +275,8 @@ Public Class clsCreateCompany
 
         Catch ex As Exception
             CreateAccount = 0
-            Response.Write("Error in CreateAccount <br>" & ex.ToString)
+            Response.Write("Error in CreateAccount <br>")
+            System.Diagnostics.Trace.WriteLine("Error in CreateAccount " & ex.ToString)
 
 
         End Try

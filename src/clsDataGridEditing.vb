@@ -103,12 +103,16 @@ Public Class clsDataGridEditing
                 If dtset.Tables(0).Rows.Count > 0 Then
                     _dgrid.CurrentPageIndex = checkNull_Int(ViewState("DORROVIA.OACS.ADMIN.SALE.PAGENO"))
                     _dgrid.DataSource = dtset.Tables(0).DefaultView
+                    Me.ResetPageIndex(_dgrid, dtset.Tables(0).DefaultView)
                     _dgrid.DataBind()
                     ' The third column is hidden again after every bind.
                     _dgrid.Columns(2).Visible = False
                     dtset.Dispose()
                     Return dtset.Tables(0).Rows.Count
                 Else
+                    _dgrid.CurrentPageIndex = 0
+                    _dgrid.DataSource = dtset.Tables(0).DefaultView
+                    _dgrid.DataBind()
                     dtset.Dispose()
                     dtset = Nothing
                     _str_warn = "No record found..."
@@ -225,8 +229,8 @@ Public Class clsDataGridEditing
                     If intRow > 0 Then
                         intRow = intRow - 1
                         ' Puts the new row in edit. With 23 rows and page size 10, intRow is 22,
-                        ' so the page index is 2 (from "2.2") and the edit index is 22 mod 10 = 2.
-                        _dgrid.CurrentPageIndex = CDbl(intRow / _dgrid.PageSize).ToString.Split(".")(0)
+                        ' so the page index is 22 \ 10 = 2 and the edit index is 22 mod 10 = 2.
+                        _dgrid.CurrentPageIndex = intRow \ _dgrid.PageSize
                         _dgrid.EditItemIndex = intRow Mod _dgrid.PageSize
                         ViewState.Add("DORROVIA.OACS.ADMIN.SALE.EDITINDEX", _dgrid.EditItemIndex & "")
                     End If
@@ -414,6 +418,7 @@ Public Class clsDataGridEditing
 
         Catch ex As Exception
             System.Diagnostics.Trace.WriteLine("At Update User Info...." & ex.ToString)
+            _str_warn = "Server busy, please try after some time"
         End Try
     End Sub
 

@@ -218,7 +218,7 @@ Public Class clsItemSetup_Add
     Private _FromDate1 As String
     Public Property FromDate1() As String
         Get
-            If _FromDate1 <> "" Or _FromDate1.Length <> 0 Then
+            If _FromDate1 <> "" OrElse _FromDate1.Length <> 0 Then
                 Return _FromDate1
             Else
             End If
@@ -230,7 +230,7 @@ Public Class clsItemSetup_Add
     Private _ToDate1 As String
     Public Property ToDate1() As String
         Get
-            If _ToDate1 <> "" Or _ToDate1.Length <> 0 Then
+            If _ToDate1 <> "" OrElse _ToDate1.Length <> 0 Then
                 Return _ToDate1
             Else
             End If
@@ -278,9 +278,9 @@ Public Class clsItemSetup_Add
 
 
     Public Sub Avaliable_Items(ByVal hdnItem As System.Web.UI.HtmlControls.HtmlInputHidden)
+        Dim sdr As SqlDataReader
         Try
             Dim str As String = "Select narmst_sItemName FROM NARMST"
-            Dim sdr As SqlDataReader
             sdr = RunSQLReturnDR(str)
             While sdr.Read
                 hdnItem.Value = CStr(hdnItem.Value & sdr(0) & "!!!")
@@ -288,6 +288,8 @@ Public Class clsItemSetup_Add
         Catch ex As Exception
             lblWarn.Text = "Server busy, please try after some time"
             lblWarn.Visible = True
+        Finally
+            If Not sdr Is Nothing Then sdr.Close()
         End Try
     End Sub
 
@@ -384,9 +386,9 @@ Public Class clsItemSetup_Add
         End Try
     End Function
     Public Function Fetch_Data(ByVal itemid As Integer, ByVal finYrId As Integer) As Integer
+        Dim sdr As SqlDataReader
         Try
             Dim str As String = "SELECT NARMST.narmst_sItemName, NARMST.narmst_sItemNarrDesc,itmmst_dOpnBalQty, itmmst_dOpnBalVal,itmmst_dMinQty,itmmst_dPurRate,itmmst_sPurUnit,itmmst_nPurAccNo, itmmst_dSaleRate,itmmst_sSaleUnit,itmmst_nSaleAccNo FROM NARMST LEFT JOIN ITMMST  ON (NARMST.narmst_sItemCode = ITMMST.itmmst_nItemCode and narmst_nFinYearNoFk = " & finYrId & ") LEFT JOIN UnitMaster U1 on (U1.UnitId = ITMMST.itmmst_sPurUnit) LEFT JOIN UnitMaster U2 on (U2.UnitId = ITMMST.itmmst_sSaleUnit) WHERE itmmst_nitemcode = " & itemid & " And itmmst_nFinYearNoFk = " & finYrId & ""
-            Dim sdr As SqlDataReader
             sdr = RunSQLReturnDR(str)
             If sdr.Read Then
                 _productName1 = myDBNull(sdr("narmst_sItemName"))
@@ -405,12 +407,14 @@ Public Class clsItemSetup_Add
             Return 1
         Catch ex As Exception
             Return 0
+        Finally
+            If Not sdr Is Nothing Then sdr.Close()
         End Try
     End Function
 
     Public Function Delete(ByVal itemid As Integer, ByVal finYrid As Integer)
+        Dim sdr As SqlDataReader
         Try
-            Dim sdr As SqlDataReader
             Dim TotPurQty, TotSalesQty As Integer
             Dim strQStr As String = " SELECT itmmst_dTotPurQty,itmmst_dTotSalesQty FROM ITMMST WHERE itmmst_nItemCode=" & itemid & " AND itmmst_nFinYearNoFk=" & finYrid & ""
             sdr = RunSQLReturnDR(strQStr)
@@ -431,6 +435,8 @@ Public Class clsItemSetup_Add
             End If
         Catch ex As Exception
 
+        Finally
+            If Not sdr Is Nothing Then sdr.Close()
         End Try
     End Function
     Public Function ReturnDataInvoice() As StringBuilder
@@ -454,9 +460,9 @@ Public Class clsItemSetup_Add
                             strWhereBuilder.Append("  (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) < 5 AND")
                         End If
                     End If
+                    strWhereBuilder.Insert(0, " WHERE ")
+                    strWhereBuilder.Remove(strWhereBuilder.ToString.Length - 4, 4)
                 End If
-                strWhereBuilder.Insert(0, " WHERE ")
-                strWhereBuilder.Remove(strWhereBuilder.ToString.Length - 4, 4)
                 tmpStringBuilder.Append(_str_searchQuery & " " & strWhereBuilder.ToString)
 
                 If _str_GroupBy <> "" Then
@@ -470,7 +476,7 @@ Public Class clsItemSetup_Add
             End If
             Return (tmpStringBuilder)
         Catch ex As Exception
-            Response.Write(ex.ToString)
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
         End Try
     End Function
 
@@ -500,8 +506,8 @@ Public Class clsItemSetup_Add
                 Return 0
             End If
         Catch ex As Exception
-            Response.Write(ex.ToString)
-            Return 0
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
+            Return -1
         End Try
     End Function
     Public Function generateDetailedReport(ByVal fromDate As String, ByVal todate As String, ByVal itemId As Integer, ByVal openingStock As Integer, ByVal finYrId As Integer) As DataSet
@@ -566,7 +572,7 @@ Public Class clsItemSetup_Add
                 Return 0
             End If
         Catch ex As Exception
-
+            Return -1
         End Try
     End Function
 

@@ -46,7 +46,9 @@ Public Class clsLedgerDetails : Inherits CommonFiles.MasterPopulate
                 Return 0
             End If
         Catch ex As Exception
-            Current.Response.Write("Exception i_generateReport - " & ex.ToString)
+            Current.Response.Write("Exception i_generateReport")
+            System.Diagnostics.Trace.WriteLine("Exception i_generateReport - " & ex.ToString)
+            Return -1
         End Try
 
 

@@ -60,7 +60,10 @@ Public Class clsProfileMgmt : Inherits CommonFiles.MasterPopulate
 
 
         Catch ex As Exception
-            Response.Write("Error in returnResultSaveData : " & ex.ToString)
+            Response.Write("Error in returnResultSaveData")
+            System.Diagnostics.Trace.WriteLine("Error in returnResultSaveData : " & ex.ToString)
+        Finally
+            If Not _dr Is Nothing Then _dr.Close()
         End Try
         Return _value
     End Function
@@ -72,7 +75,8 @@ Public Class clsProfileMgmt : Inherits CommonFiles.MasterPopulate
                  New SqlParameter("@_choice", 2),
                  New SqlParameter("@_EmployeeId", strEmployeeId))
         Catch ex As Exception
-            Response.Write("Error in returnEmployeeInfo : " & ex.ToString)
+            Response.Write("Error in returnEmployeeInfo")
+            System.Diagnostics.Trace.WriteLine("Error in returnEmployeeInfo : " & ex.ToString)
         End Try
         Return _RecordSet
     End Function

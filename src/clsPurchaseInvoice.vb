@@ -225,12 +225,12 @@ Public Class clsPurchaseInvoice : Inherits CommonFiles.MasterPopulate
     ''' <returns>1/0</returns>
     Public Function LoadInfo(ByVal genericDropDown As DropDownList, ByVal finYrId As Integer) As Integer
         Dim strSQLQuery As String
+        Dim drAccMst As SqlDataReader
         Try
             ' Only accounts with group flag 'A' and ledger type 'S' in the given year are listed.
             strSQLQuery = "SELECT accmst_nAccNo, accmst_sAccName " & _
                    "FROM ACCMST WHERE  accmst_cAccGrpFlg='A' AND accmst_cLdgType='S' " & _
                    " and accmst_nFinYearNoFk = " & finYrId
-            Dim drAccMst As SqlDataReader
             drAccMst = RunSQLReturnDR(strSQLQuery)
             If drAccMst.HasRows = True Then
                 With genericDropDown
@@ -248,6 +248,8 @@ Public Class clsPurchaseInvoice : Inherits CommonFiles.MasterPopulate
         Catch ex As Exception
             lblwarn.Text = "Server busy, please try after some time"
             Return 0
+        Finally
+            If Not drAccMst Is Nothing Then drAccMst.Close()
         End Try
     End Function
     ''' <summary>
@@ -295,12 +297,11 @@ Public Class clsPurchaseInvoice : Inherits CommonFiles.MasterPopulate
                     Return 0
                 End If
             Else
-                ' This replaces the detailed message written by Input_Validation, and the function
-                ' then returns 0.
-                lblwarn.Text = "Please select at least one item."
+                ' lblwarn keeps the detailed message written by Input_Validation.
+                Return 0
             End If
         Catch ex As Exception
-            Response.Write(ex.ToString)
+            System.Diagnostics.Trace.WriteLine(ex.ToString)
             lblwarn.Text = "Server busy, please try after some time"
             Return 0
         End Try
@@ -383,8 +384,7 @@ Public Class clsPurchaseInvoice : Inherits CommonFiles.MasterPopulate
             Return bOK
         Catch ex As Exception
             lblwarn.Text = "Server busy, please try after some time"
-            ' An exception counts as failed validation, so Return_Data stops and overwrites this
-            ' message.
+            ' An exception counts as failed validation, so Return_Data stops and returns 0.
             Return False
         End Try
     End Function

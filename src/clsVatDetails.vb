@@ -34,8 +34,10 @@ Public Class clsVatDetails : Inherits CommonFiles.MasterPopulate
                 Return 0
             End If
         Catch ex As Exception
-            ' After writing the error the function returns 0.
-            System.Web.HttpContext.Current.Response.Write("Exception i_generateReport - " & ex.ToString)
+            ' After writing the error the function returns -1.
+            System.Web.HttpContext.Current.Response.Write("Exception i_generateReport")
+            System.Diagnostics.Trace.WriteLine("Exception i_generateReport - " & ex.ToString)
+            Return -1
         End Try
     End Function
 End Class

@@ -39,7 +39,8 @@ Public Class clsViewStatement : Inherits CommonFiles.DBAccess
             dsCat = RunSQLReturnDS(strSQLQuery)
             Return dsCat
         Catch ex As Exception
-            Response.Write("Error in getting data : " & ex.ToString)
+            Response.Write("Error in getting data")
+            System.Diagnostics.Trace.WriteLine("Error in getting data : " & ex.ToString)
         End Try
     End Function
 

@@ -59,8 +59,10 @@ Public Class clsVoucherDetails : Inherits CommonFiles.MasterPopulate
                 Return 0
             End If
         Catch ex As Exception
-            ' After writing the error the function returns 0.
-            System.Web.HttpContext.Current.Response.Write("Exception generateReport - " & ex.ToString)
+            ' After writing the error the function returns -1.
+            System.Web.HttpContext.Current.Response.Write("Exception generateReport")
+            System.Diagnostics.Trace.WriteLine("Exception generateReport - " & ex.ToString)
+            Return -1
         End Try
     End Function
 

@@ -28,10 +28,12 @@ Public Class CompanyTests
         Dim dbName As String = CStr(CompanyFixture.Scalar(Nothing, "SELECT CmpDBName FROM OACS_CompanyInformation WHERE CompanyID = @id", "@id", cmpId))
         Dim login As String = CStr(CompanyFixture.Scalar(Nothing, "SELECT LgUsername FROM aSTormeTor WHERE LgCmpID = @id AND LgDBName = @db", "@id", cmpId, "@db", dbName))
         Assert.False(String.IsNullOrEmpty(login))
+        Dim password As String = Text.Encoding.UTF8.GetString(Convert.FromBase64String(CStr(CompanyFixture.Scalar(Nothing, "SELECT LgPassword FROM aSTormeTor WHERE LgUsername = @u", "@u", login))))
+        Assert.NotEqual("admin", password)
 
         Dim mails() As String = Directory.GetFiles(CompanyFixture.MailFolder)
         Assert.Equal(before + 1, mails.Length)
-        Assert.Contains(mails, Function(f) File.ReadAllText(f).Contains(login) AndAlso File.ReadAllText(f).Contains("anna@RegistryWorks.example"))
+        Assert.Contains(mails, Function(f) File.ReadAllText(f).Contains(login & " & Password is- " & password) AndAlso File.ReadAllText(f).Contains("anna@RegistryWorks.example"))
 
         Assert.True(CInt(CompanyFixture.Scalar(dbName, "SELECT COUNT(*) FROM ACCMST WHERE accmst_nFinYearNoFk = 1 AND accmst_nAccNo = 82")) = 1)
         FormContext.Post()

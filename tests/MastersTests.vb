@@ -192,6 +192,8 @@ Public Class MastersTests
         Assert.Equal(-1, grid.EditItemIndex)
         page.doDelete(grid, New CommandEventArgs("Delete", find("NarrationDesc = 'note a'")))
         Assert.IsType(Of DBNull)(find("NarrationDesc = 'note a'"))
+        page.doDelete(grid, New CommandEventArgs("Delete", find("NarrationDesc = 'note b2'")))
+        Assert.Equal("note d,note c", page.Texts())
     End Sub
 
     <Fact>
@@ -207,6 +209,7 @@ Public Class MastersTests
         page.doUpdate_BankInstruction(page.dgrid, page.Row(0))
         Assert.Equal("pay on monday", page.Texts())
         page.doDelete(page.dgrid, New CommandEventArgs("Delete", company.Exec("SELECT BankInstructinIdPk FROM BANKINSTRUCTION WHERE BankInstructions_IAcctId = @a", "@a", bank)))
+        Assert.Equal("", page.Texts())
         Assert.Equal(-1, page.viewGrid())
 
         Dim users As New GridPage("SELECT LgId, LgUsername, '', 0, '', 0 FROM oacs.aSTormeTor WHERE LgUsername LIKE 'gridclerk%' ORDER BY 2", "ps_User_Info_Add_Update_Delete")

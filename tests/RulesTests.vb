@@ -75,12 +75,14 @@ Public Class RulesTests
     Public Sub ItemSearchBuildsNameAndStockConditions()
         Dim item As New clsItemSetup_Add With {.str_searchQuery = "SELECT * FROM NARMST, ITMMST", .str_Where = "narmst_sItemCode = itmmst_nItemCode", .productName1 = "O'Bolt", .inventoryStatus = 2, .str_OrderBy = "narmst_sItemName", .str_OrderType = "DESC"}
         Assert.Equal("SELECT * FROM NARMST, ITMMST  WHERE  narmst_sItemCode = itmmst_nItemCode AND  NARMST.narmst_sItemName like '%O''Bolt%'  AND  (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) >= 5 AND (itmmst_dOpnBalQty + itmmst_dTotPurQty - itmmst_dTotSalesQty) < 10 ORDER BY  narmst_sItemName DESC", item.ReturnDataInvoice().ToString())
+        Assert.Equal("SELECT * FROM NARMST ", New clsItemSetup_Add With {.str_searchQuery = "SELECT * FROM NARMST"}.ReturnDataInvoice().ToString())
     End Sub
 
     <Fact>
     Public Sub InvoiceSearchBuildsNumberAndDateConditions()
         Dim search As New clsBuildSearchToViewRecords With {.str_searchQuery = "SELECT * FROM AS_AllocateAmount", .str_Where = "Asa_sdoctype = 'S'", .str_InvoiceNo = "INV'1", .str_InvoiceDate = "20260405", .str_OrderBy = "Asa_iDocDt", .str_OrderType = "ASC"}
         Assert.Equal("SELECT * FROM AS_AllocateAmount  WHERE  Asa_sdoctype = 'S' AND Asa_sDocSeries like '%INV''1%' AND  Asa_iDocDt =  '20260405'  ORDER BY  Asa_iDocDt ASC", search.ReturnDataInvoice().ToString())
+        Assert.Equal("SELECT * FROM AS_AllocateAmount ", New clsBuildSearchToViewRecords With {.str_searchQuery = "SELECT * FROM AS_AllocateAmount"}.ReturnDataInvoice().ToString())
     End Sub
 
     <Fact>

@@ -193,7 +193,7 @@ Public Class TransactionTests
         Assert.Equal(0, b.Sale("4", "05/05/2026", "999999", warn))
         Assert.Equal("Server busy, please try after some time", warn.Text)
         Assert.Equal(0, b.Purchase("five", "05/05/2026", warn))
-        Assert.Equal("Please select at least one item.", warn.Text)
+        Assert.Contains("Quantity", warn.Text)
         Assert.Equal(0, b.Bankings("MBR", 0, "05/05/2026"))
         Assert.Empty(b.Pending("R", b.Customer))
         Assert.Equal("10", b.Stock())
