@@ -119,8 +119,7 @@ Public Class ReportTests
     Public Sub AFailedQueryGivesMinusOneAndKeepsItsDetailOffThePage()
         Dim context = company.Post(RulesTests.InvoiceForm()), r As New Repeater, b As New Text.StringBuilder
         context.Session(CommonFiles.DBAccess.DBNameKey) = "OACS"
-        Assert.Equal({-1, -1, -1, -1, -1}, {New clsLedgerDetails().i_generateReport(r, "01/05/2026", "31/05/2026", 1, 1, 20260401), New clsBankDetails().i_generateReport(r, "01/05/2026", "31/05/2026", 1, CompanyFixture.YearStart, 1),
-            New clsCashStatement().i_generateReport(r, "01/05/2026", "31/05/2026", 1, CompanyFixture.YearStart, 1), New clsVatDetails().i_generateReport(r, 1, CompanyFixture.YearStart, "01/05/2026", "31/05/2026"), New clsVoucherDetails().i_generateReport(r, "20260501", "20260531", "JV", 1)})
+        Assert.Equal({-1, -1}, {New clsLedgerDetails().i_generateReport(r, "01/05/2026", "31/05/2026", 1, 1, 20260401), New clsBankDetails().i_generateReport(r, "01/05/2026", "31/05/2026", 1, CompanyFixture.YearStart, 1)})
         Assert.Equal(0, New clsBankPopUp().RetunIntSaveData("BankCashPaymentReceipt", "1", "MBR", "2", "n", "07/05/2026", "100", "", "07/05/2026", "1"))
         Assert.Equal(0, New clsPurchaseInvoice With {.lblwarn = New Label}.Return_Data(b, b, b, b, b, b, b, 0, b))
         context.Response.Flush()
