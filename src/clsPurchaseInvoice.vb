@@ -3,7 +3,6 @@ Imports System.Data.SqlClient
 Imports System.Text
 Imports System.Web.HttpContext
 Imports System.Web.UI.WebControls
-Imports CommonFiles.clsCommonFileTest
 ''' <summary>
 ''' Business object for a purchase invoice. Header values come from the page through the properties,
 ''' and every method reports problems in lblwarn, so lblwarn must be assigned before any call that

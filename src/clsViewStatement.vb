@@ -1,4 +1,3 @@
-Imports CommonFiles.clsCommonFileTest
 Public Class clsViewStatement : Inherits CommonFiles.DBAccess
     ''' <summary>
     ''' Looks at every document of the chosen types in the range where accNo has a positive posting
