@@ -14,7 +14,6 @@ Imports CommonFiles
 Public Class GetRunningTotal
     Inherits MasterPopulate
 
-    Private _AccName As String
     Public ReadOnly Property AccName(ByVal accid As String, ByVal _finyrId As Integer) As String
         Get
 
@@ -229,8 +228,6 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
     End Function
     Public Sub Create_CurrDate()
         Dim strbCrNo As String
-        Dim dr As SqlDataReader
-        Dim strsql As String
         Try
             Dim strcurrday As String
             ' Day and month are zero-padded to two digits, so day 5 becomes "05" and the string
@@ -255,12 +252,7 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
     End Sub
     Public Function LoadInfo(ByVal ACCID As Integer, ByVal acctType As Integer, ByVal genericDropDown As DropDownList) As Integer
         Dim strled As String
-
         Dim dr As SqlDataReader
-        Dim Prop() As String
-        Dim ds As DataSet
-
-        Dim sBankSCD As String
 
         Try
             ' Account type 1 maps to ledger "M", 2 to "D" and 3 to "C". Any other value leaves

@@ -1,7 +1,6 @@
 Public Class clsBankCashPaymentReciept : Inherits CommonFiles.MasterPopulate
 
     Dim strSql As String
-    Dim dset As Data.DataSet
     Dim dreader As SqlClient.SqlDataReader
 
     Dim strDocId As String

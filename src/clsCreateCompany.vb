@@ -4,9 +4,6 @@ Imports System.Web
 Public Class clsCreateCompany
     Inherits CommonFiles.MailComponent
 
-    Dim myTrans As SqlTransaction
-    Dim cn1 As SqlConnection
-
     Public Function returnResultSaveData(ByVal intCallType As Integer, ByVal strFinStartDate As String, ByVal strFinEndDate As String, ByVal strCompanyName As String, ByVal strRegistredAddress As String, ByVal strCity As String, ByVal strPostalCode As String, ByVal intPayeeFlag As Integer, ByVal strPayeeDisticRef As String, ByVal strAccountRef As String, ByVal intVatFlag As Integer, ByVal strVatRegNo As String, ByVal strVatPhoneNo As String, ByVal strVatRate1 As String, ByVal strVatRate2 As String, ByVal strVatRate3 As String, ByVal strLogo As String, ByVal intTempId As Integer, ByVal intConType As Integer, ByVal strInvoiceSuffix As String, ByVal strInvoiceStart As String, ByVal intNoOfPartners As Integer, ByVal strbManaging As System.Text.StringBuilder, ByVal strbPercentage As System.Text.StringBuilder, ByVal strbFirstName As System.Text.StringBuilder, ByVal strbLastName As System.Text.StringBuilder, ByVal strbAddress1 As System.Text.StringBuilder, ByVal strbAddress2 As System.Text.StringBuilder, ByVal strbPhoneNo As System.Text.StringBuilder, ByVal strbFaxNo As System.Text.StringBuilder, ByVal strbMobNo As System.Text.StringBuilder, ByVal strbEmail As System.Text.StringBuilder, Optional ByVal strCmpId As String = "", Optional ByVal strIncorporationNo As String = "", Optional ByVal strIncorporationDate As String = "", Optional ByVal strCorporationTaxRef As String = "", Optional ByVal CountryId As String = "") As Integer
         Try
             '*************************************************************************************************
@@ -93,7 +90,6 @@ Public Class clsCreateCompany
     Protected Function CreateNewDB(ByVal cmpId As Integer, ByVal strFinStartDate As String, ByVal strFinEndDate As String, ByVal intTempId As Integer) As Boolean
 
         Dim strnewDBName As String
-        Dim strsql1 As String
         Dim rs1 As SqlDataReader
         Try
             '****************************************************

@@ -4,8 +4,6 @@ Imports System.Data.SqlClient
 Public Class clsInvoiceFormat
     Inherits CommonFiles.MasterPopulate
 
-    Private fromDate, toDate As String
-
     Public Sub New()
 
     End Sub

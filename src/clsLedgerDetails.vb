@@ -3,20 +3,13 @@ Imports System.Web.HttpContext
 Imports System.Web.UI.WebControls
 
 Public Class clsLedgerDetails : Inherits CommonFiles.MasterPopulate
-    Dim frmDate, toDate As String
-    Dim dt_FromDate, dt_ToDate As String
-
     Public Function i_generateReport(ByVal genericRepeater As Repeater, ByVal fromDate As String, ByVal ToDate1 As String, _
                                         ByVal accId As Integer, ByVal finyrId As Integer, ByVal finYrStartDate As Integer) As Integer
-        Dim frmDate, toDate As String
         Dim dt_FromDate, dt_ToDate As String
         Try
 
-            frmDate = fromDate
-            toDate = ToDate1
-
-            dt_FromDate = Right(frmDate, 4) & Right(Left(frmDate, 5), 2) & Left(frmDate, 2)
-            dt_ToDate = Right(toDate, 4) & Right(Left(toDate, 5), 2) & Left(toDate, 2)
+            dt_FromDate = Right(fromDate, 4) & Right(Left(fromDate, 5), 2) & Left(fromDate, 2)
+            dt_ToDate = Right(ToDate1, 4) & Right(Left(ToDate1, 5), 2) & Left(ToDate1, 2)
 
             Dim _dataset As DataSet = RunSPReturnDataSet("PeriodicAccountLedgerReport", _
                                                          New SqlParameter("@_FromDate", dt_FromDate), _
