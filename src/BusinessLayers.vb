@@ -198,7 +198,7 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
                 Next
             End If
             ' With no rows, strHide is still Nothing and the hidden field ends up empty.
-            CType(itemval, HtmlControls.HtmlInputControl).Value = strHide
+            itemval.Value = strHide
             dsProduct.Clear()
             dsProduct = Nothing
             Return 1

@@ -140,8 +140,7 @@ Public Class clsBuildSearchToViewRecords : Inherits CommonFiles.CommonFunction
     Public Function BuildGrid() As Integer
         Try
             Dim dsData As DataSet
-            Dim strSql As StringBuilder = New StringBuilder("")
-            strSql = ReturnDataInvoice()
+            Dim strSql As StringBuilder = ReturnDataInvoice()
             dsData = RunSQLReturnDS(strSql.ToString)
             If dsData.Tables(0).Rows.Count > 0 Then
                 _GenericGrid.DataSource = dsData.Tables(0).DefaultView

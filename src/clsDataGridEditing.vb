@@ -291,7 +291,7 @@ Public Class clsDataGridEditing
                 ' ID -1 means the AddNew placeholder. It is inserted (CallType 2) with the account
                 ' from the dropdown. Otherwise the row is updated (CallType 3) with the account
                 ' from the hidden field.
-                If IntNarrationId <> CDbl("-1") Then
+                If IntNarrationId <> -1 Then
                     Dim hdnAcctID As HtmlInputHidden = CType(e.Item.FindControl("hdn_IdAcct"), HtmlInputHidden)
                     intAcctId = CInt(hdnAcctID.Value)
                     ' A "#" typed by the user is stored as a line break.
@@ -361,7 +361,7 @@ Public Class clsDataGridEditing
             End If
 
             If Me.checkNull_Int(ViewState("DORROVIA.OACS.ADMIN.SALE.EDITINDEX")) > -1 Then
-                If IntBankInstrctionId <> CDbl("-1") Then
+                If IntBankInstrctionId <> -1 Then
                     Dim hdnAcctID As HtmlInputHidden = CType(e.Item.FindControl("hdn_IdAcct"), HtmlInputHidden)
                     intAcctId = CInt(hdnAcctID.Value)
                     RunSP("ps_Bank_Instruction_Add_Update_Delete", New SqlParameter("@CallType", 3), New SqlParameter("@BankInstructinIdPk", IntBankInstrctionId), New SqlParameter("@BankInstructions", strBankInstruction.Replace("#", "<br>")), New SqlParameter("@DefualtInstructions", bitDeflt), New SqlParameter("@BankInstructions_IAcctId", intAcctId))

@@ -283,7 +283,7 @@ Public Class clsItemSetup_Add
             Dim str As String = "Select narmst_sItemName FROM NARMST"
             sdr = RunSQLReturnDR(str)
             While sdr.Read
-                hdnItem.Value = CStr(hdnItem.Value & sdr(0) & "!!!")
+                hdnItem.Value = hdnItem.Value & sdr(0) & "!!!"
             End While
         Catch ex As Exception
             lblWarn.Text = "Server busy, please try after some time"
@@ -484,8 +484,7 @@ Public Class clsItemSetup_Add
         'This functiion will return total number of records reterive from database. If there is no record it will return zero
 
         Try
-            Dim QStr As New StringBuilder("")
-            QStr = ReturnDataInvoice()
+            Dim QStr As StringBuilder = ReturnDataInvoice()
             Dim ds As DataSet
             ds = RunSQLReturnDS(QStr.ToString)
             If ds.Tables(0).Rows.Count > 0 Then

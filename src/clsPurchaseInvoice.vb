@@ -288,9 +288,7 @@ Public Class clsPurchaseInvoice : Inherits CommonFiles.MasterPopulate
                                                          New SqlParameter("@exp_Total", TotalExp), _
                                                          New SqlParameter("@arr_ExpVatAmt", strbExpVat.ToString), _
                                                          New SqlParameter("@Asa_nTransferId", _i_finYearId))
-                ' False converts to 0 here, so any non-zero result from the procedure is returned
-                ' as it is.
-                If iret <> False Then
+                If iret <> 0 Then
                     Return iret
                 Else
                     Return 0
@@ -320,7 +318,7 @@ Public Class clsPurchaseInvoice : Inherits CommonFiles.MasterPopulate
         Try
             Dim strErr As String = ""
             'Account Name
-            strErr = frmCheck("number", (System.Web.HttpContext.Current.Request.Form("drpAccount")), strErr, "Account Name", "no")
+            strErr = frmCheck("number", Request.Form("drpAccount"), strErr, "Account Name", "no")
 
             'Invoice date
             strErr = frmCheck("date", Request.Form("txtInvoiceDate"), strErr, "Invoice Date", "no")
