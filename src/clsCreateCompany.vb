@@ -126,7 +126,7 @@ Public Class clsCreateCompany
                    ", FILENAME ='" & strMdfname & "', SIZE = 100MB, MAXSIZE = 100MB, FILEGROWTH = 10MB) " & _
                    "LOG ON  ( NAME = " & strLogfileName & ", FILENAME = '" & strldfname & "',  SIZE = 25MB, MAXSIZE = 25MB, FILEGROWTH = 1MB )")
 
-            Session("DORROVIA.OACS.DBNAME") = strnewDBName
+            Session(DBNameKey) = strnewDBName
 
             '********************************************************************************
             '********************************************************************************
@@ -176,7 +176,7 @@ Public Class clsCreateCompany
             dsScript.Dispose()
 
             'Now changing the session of the database name to the default for the new account
-            Session("DORROVIA.OACS.DBNAME") = "OACS"
+            Session(DBNameKey) = "OACS"
             '***********************************************************
             'Now create an account with an initial default settings
             '***********************************************************
@@ -220,7 +220,7 @@ Public Class clsCreateCompany
 
         Catch ex As Exception
             CreateNewDB = False
-            Session("DORROVIA.OACS.DBNAME") = "OACS"
+            Session(DBNameKey) = "OACS"
             System.Diagnostics.Trace.WriteLine(ex.ToString)
         End Try
 

@@ -25,7 +25,7 @@ Public Class clsProfileMgmt : Inherits CommonFiles.MasterPopulate
                  New SqlParameter("@_NILetter", strNiLetter),
                  New SqlParameter("@_DOJ", strDOJ),
                  New SqlParameter("@_IsDirector", strIsDirector),
-                 New SqlParameter("@_Db", Session("DORROVIA.OACS.DBNAME")))
+                 New SqlParameter("@_Db", Session(DBNameKey)))
 
             Else
                 _dr = RunSPReturnDR("PAYROLL_EMPLOYEE", _
@@ -47,7 +47,7 @@ Public Class clsProfileMgmt : Inherits CommonFiles.MasterPopulate
                   New SqlParameter("@_NILetter", strNiLetter),
                   New SqlParameter("@_DOJ", strDOJ),
                   New SqlParameter("@_IsDirector", strIsDirector),
-                  New SqlParameter("@_Db", myTrim(Session("DORROVIA.OACS.DBNAME"))),
+                  New SqlParameter("@_Db", myTrim(Session(DBNameKey))),
                   New SqlParameter("@_Usernm", strUserNAme),
                     New SqlParameter("@_nFinYearNoFk", myTrim(Session("DORROVIA.OACS.CLIENT.FINYRID"))),
                   New SqlParameter("@_Userpwd", EncodeBase64(strPassword)))
