@@ -156,10 +156,10 @@ Public Class clsBuildSearchToViewRecords : Inherits CommonFiles.CommonFunction
     End Function
     Public Function DisplayInvoice(ByVal InvoiceNo As String, ByVal CompName As String, ByVal compid As Integer) As DataSet
         Try
-            Dim dsBankPayment As DataSet
-            dsBankPayment = RunSPReturnDataSet("SALEREPORT", New SqlParameter("@choice", "2"), New SqlParameter("@_CompanyName", CompName), New SqlParameter("@PassInvoiceNo", InvoiceNo), New SqlParameter("@DocType", "0"), New SqlParameter("@_finYearId", _i_finYearId), New SqlParameter("@_Cmp_Id", compid))
-            If dsBankPayment.Tables(0).Rows.Count > 0 Then
-                Return dsBankPayment
+            Dim dsInvoice As DataSet
+            dsInvoice = RunSPReturnDataSet("SALEREPORT", New SqlParameter("@choice", "2"), New SqlParameter("@_CompanyName", CompName), New SqlParameter("@PassInvoiceNo", InvoiceNo), New SqlParameter("@DocType", "0"), New SqlParameter("@_finYearId", _i_finYearId), New SqlParameter("@_Cmp_Id", compid))
+            If dsInvoice.Tables(0).Rows.Count > 0 Then
+                Return dsInvoice
             End If
         Catch ex As Exception
             Response.Write("At DisplayInvoice")

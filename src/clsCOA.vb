@@ -66,20 +66,20 @@ Public Class clsCOA : Inherits MasterPopulate
 #Region "to check if pure parent group and eligible to edit or not"
     'for check edit of parent group or not
     Public Function isopen_bal_0(ByVal strAcctId As String, ByVal strFinId As String) As Boolean
-        Dim dbExist As Boolean
+        Dim blnZeroBalance As Boolean
         Dim rdrData As SqlDataReader
         Dim sqlstr As String
         Try
-            dbExist = True
+            blnZeroBalance = True
             sqlstr = "select isnull(accmst_dCurrOpnBal,0) from accmst where accmst_nAccNo='" & Replace(strAcctId, "'", "''") & "' and accmst_nFinYearNoFk=" & CInt(strFinId) & ""
             rdrData = RunSQLReturnDR(sqlstr)
             If rdrData.Read() Then
                 If Val(rdrData(0)) > 0.0 Then
-                    dbExist = False
+                    blnZeroBalance = False
                 End If
             End If
             rdrData.Close()
-            Return dbExist
+            Return blnZeroBalance
         Catch ex As Exception
             Response.Write("Error in isopen_bal_0 <br>")
             System.Diagnostics.Trace.WriteLine("Error in isopen_bal_0 " & ex.ToString)
@@ -88,18 +88,18 @@ Public Class clsCOA : Inherits MasterPopulate
 #End Region
 #Region "to check if parent or leaf"
     Public Function isParaent(ByVal strAcctId As String, ByVal strFinId As String) As Boolean
-        Dim dbExist As Boolean
+        Dim blnHasChild As Boolean
         Dim rdrData As SqlDataReader
         Dim sqlstr As String
         Try
-            dbExist = False
+            blnHasChild = False
             sqlstr = "select accmst_nAccNo from accmst where accmst_nGrpNo='" & Replace(strAcctId, "'", "''") & "' and ISNULL(accmst_nFinYearNoFk,'0') = " & CInt(strFinId)
             rdrData = RunSQLReturnDR(sqlstr)
             If rdrData.Read Then
-                dbExist = True
+                blnHasChild = True
             End If
             rdrData.Close()
-            Return dbExist
+            Return blnHasChild
         Catch ex As Exception
             Response.Write("Error in isParaent <br>")
             System.Diagnostics.Trace.WriteLine("Error in isParaent " & ex.ToString)

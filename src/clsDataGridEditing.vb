@@ -98,8 +98,8 @@ Public Class clsDataGridEditing
                 Dim dtset As DataSet
                 ' The sort direction is appended to the select text, so the select must end with
                 ' an ORDER BY column. Before the first sort nothing is added.
-                Dim strTest As String = _strSelect & " " & ViewState("sortgrid")
-                dtset = RunSQLReturnDS(strTest)
+                Dim strQuery As String = _strSelect & " " & ViewState("sortgrid")
+                dtset = RunSQLReturnDS(strQuery)
                 If dtset.Tables(0).Rows.Count > 0 Then
                     _dgrid.CurrentPageIndex = checkNull_Int(ViewState("DORROVIA.OACS.ADMIN.SALE.PAGENO"))
                     _dgrid.DataSource = dtset.Tables(0).DefaultView
@@ -213,7 +213,7 @@ Public Class clsDataGridEditing
             ' Placeholder row values in column order. A first value of -1 marks the row as new,
             ' and the update handlers insert when the hidden ID is "-1". The values must fit the
             ' select's column layout.
-            Dim FilterArray() As Object = {-1, "", "", False, "0", -1}
+            Dim arrNewRow() As Object = {-1, "", "", False, "0", -1}
 
             Me.CheckIsEditing("")
 
@@ -221,10 +221,10 @@ Public Class clsDataGridEditing
                 Me.AddingNew = True
                 If _strSelect <> "" Then
                     Dim dtset As DataSet
-                    Dim strTest As String = _strSelect & " " & ViewState("sortgrid")
-                    dtset = RunSQLReturnDS(strTest)
+                    Dim strQuery As String = _strSelect & " " & ViewState("sortgrid")
+                    dtset = RunSQLReturnDS(strQuery)
                     ' Appended after the sorted rows, so the blank row lands on the last page.
-                    dtset.Tables(0).Rows.Add(FilterArray)
+                    dtset.Tables(0).Rows.Add(arrNewRow)
                     Dim intRow As Integer = dtset.Tables(0).Rows.Count
                     If intRow > 0 Then
                         intRow = intRow - 1

@@ -8,7 +8,7 @@ Public Class clsInvoiceFormat
 
     End Sub
     ''' <summary>
-    ''' Number of formats flagged as default. Returns 0 if the query throws.
+    ''' The key of the format flagged as default; 0 when there is none or the query throws.
     ''' </summary>
     Public Function checkedRdoInvFormat() As Integer
         Try

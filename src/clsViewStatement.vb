@@ -5,7 +5,7 @@ Public Class clsViewStatement : Inherits CommonFiles.DBAccess
     ''' counter-entries of the statement. Returns Nothing on error.
     ''' </summary>
     Function Get_Data(ByVal FrmDate As String, ByVal Todate As String, ByVal docType As String, ByVal accNo As Integer, ByVal intFinId As Integer) As DataSet
-        Dim dsCat As DataSet
+        Dim dsStatement As DataSet
         Dim strSQLQuery As String
         Try
             ' dochdr_lDocDt is compared as text and displayed by reordering a YYYYMMDD value into
@@ -35,8 +35,8 @@ Public Class clsViewStatement : Inherits CommonFiles.DBAccess
                          " and postng_nFinYearNoFk=" & intFinId & _
                          " and postng_dAmtBase > 0.00 and dochdr_sDocType in (" & sqlDocType & ")) group by accmst_sAccName,dochdr_lDocDt,postng_dAmtBase,postng_cAmtSign,dochdr_sDocType, DOCHDR.dochdr_lDocId, POSTNG.postng_nAccNo " & _
                          " order by dochdr_lDocDt,dochdr_lDocId "
-            dsCat = RunSQLReturnDS(strSQLQuery)
-            Return dsCat
+            dsStatement = RunSQLReturnDS(strSQLQuery)
+            Return dsStatement
         Catch ex As Exception
             Response.Write("Error in getting data")
             System.Diagnostics.Trace.WriteLine("Error in getting data : " & ex.ToString)
