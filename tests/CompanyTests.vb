@@ -1,7 +1,7 @@
 Imports System.IO
 Imports BusinessLayers
 
-''' <summary>Job 1: register a company and create its database.</summary>
+''' <summary>Register a company and create its database.</summary>
 Public Class CompanyTests
     <Fact>
     Public Sub RegisteredCompanyGetsItsDatabaseLoginAndMail()

@@ -56,7 +56,7 @@ Public Class Cell
     End Sub
 End Class
 
-''' <summary>Jobs 2, 3, 14 and 16 in the shared company.</summary>
+''' <summary>Chart of accounts, items, the editing grid and employee profiles in the shared company.</summary>
 <Collection("Company")>
 Public Class MastersTests
     Private ReadOnly company As Fx

@@ -1,8 +1,9 @@
 Imports BusinessLayers
 
 ''' <summary>
-''' Jobs 3 (stock reports), 8 (voucher print), 9, 10, 12, 13: the rows that the repeater, table,
-''' grid or data set receives over documents saved through src/'s own calls (see Books).
+''' The stock reports, the voucher print, the invoice search and print, the period reports, the
+''' pending invoices and the running balances: the rows that the repeater, table, grid or data set
+''' receives over documents saved through src/'s own calls (see Books).
 ''' </summary>
 <Collection("Company")>
 Public Class ReportTests

@@ -96,7 +96,7 @@ Friend Class Books
     End Function
 End Class
 
-''' <summary>Jobs 4-8: sale and purchase invoices, payments and receipts, allocation, journals.</summary>
+''' <summary>Sale and purchase invoices, payments and receipts, allocation, journals.</summary>
 <Collection("Company")>
 Public Class TransactionTests
     Private ReadOnly company As CompanyFixture
