@@ -109,7 +109,6 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
         Get
             If _i_InvoiceType <> -1000 Then
                 Return _i_InvoiceType
-            Else
             End If
         End Get
         Set(ByVal value As Object)
@@ -121,7 +120,6 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
         Get
             If _i_Total <> -1000 Then
                 Return _i_Total
-            Else
             End If
         End Get
         Set(ByVal value As Double)
@@ -133,7 +131,6 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
         Get
             If _i_TotalVat <> -1000 Then
                 Return _i_TotalVat
-            Else
             End If
         End Get
         Set(ByVal value As Double)
@@ -146,7 +143,6 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
             ' An empty string is treated as unset, so the getter returns Nothing.
             If Not _str_InvoiceDate = "" Then
                 Return _str_InvoiceDate
-            Else
             End If
         End Get
         Set(ByVal value As String)
@@ -158,7 +154,6 @@ Public Class cls_SaleAddInvoice : Inherits MasterPopulate
         Get
             If Not _str_InvoicingClient = "" Then
                 Return _str_InvoicingClient
-            Else
             End If
         End Get
         Set(ByVal value As String)

@@ -240,8 +240,6 @@ Public Class clsDataGridEditing
                     dtset.Dispose()
                     dtset = Nothing
                 End If
-            Else
-
             End If
         Catch ex As Exception
             System.Diagnostics.Trace.WriteLine("At Add New" & ex.ToString)
@@ -406,7 +404,6 @@ Public Class clsDataGridEditing
             If Me.checkNull_Int(ViewState("DORROVIA.OACS.ADMIN.SALE.EDITINDEX")) > -1 Then
                 If struserName <> "-1" Then
                     RunSP("ps_User_Info_Add_Update_Delete", New SqlParameter("@CallType", 3), New SqlParameter("@LgUsername", strUserNewName), New SqlParameter("@LgUserNameHid", struserName))
-                Else
                 End If
                 AddingNew = False
             End If

@@ -53,7 +53,6 @@ Public Class clsItemSetup_Add
         Get
             If _openingQty <> -1000 Then
                 Return _openingQty
-            Else
             End If
         End Get
         Set(ByVal Value As Integer)
@@ -66,7 +65,6 @@ Public Class clsItemSetup_Add
         Get
             If _openingValue <> -1000 Then
                 Return _openingValue
-            Else
             End If
         End Get
         Set(ByVal Value As Double)
@@ -78,7 +76,6 @@ Public Class clsItemSetup_Add
         Get
             If _minQuty <> -1000 Then
                 Return _minQuty
-            Else
             End If
         End Get
         Set(ByVal Value As Integer)
@@ -91,7 +88,6 @@ Public Class clsItemSetup_Add
         Get
             If _purchaseRate <> -1000 Then
                 Return _purchaseRate
-            Else
             End If
         End Get
         Set(ByVal Value As Double)
@@ -104,7 +100,6 @@ Public Class clsItemSetup_Add
         Get
             If _purchaseUnit <> -1000 Then
                 Return _purchaseUnit
-            Else
             End If
         End Get
         Set(ByVal Value As Integer)
@@ -117,7 +112,6 @@ Public Class clsItemSetup_Add
         Get
             If _purchaseAccount <> -1000 Then
                 Return _purchaseAccount
-            Else
             End If
         End Get
         Set(ByVal Value As Integer)
@@ -130,7 +124,6 @@ Public Class clsItemSetup_Add
         Get
             If _SaleRate <> -1000 Then
                 Return _SaleRate
-            Else
             End If
         End Get
         Set(ByVal Value As Double)
@@ -143,7 +136,6 @@ Public Class clsItemSetup_Add
         Get
             If _SaleUnit <> -1000 Then
                 Return _SaleUnit
-            Else
             End If
         End Get
         Set(ByVal Value As Integer)
@@ -156,7 +148,6 @@ Public Class clsItemSetup_Add
         Get
             If _SaleAccount <> -1000 Then
                 Return _SaleAccount
-            Else
             End If
         End Get
         Set(ByVal Value As Integer)
@@ -169,7 +160,6 @@ Public Class clsItemSetup_Add
         Get
             If _str_searchQuery <> "" Or _str_searchQuery.Length <> 0 Then
                 Return _str_searchQuery
-            Else
             End If
         End Get
         Set(ByVal Value As String)
@@ -182,7 +172,6 @@ Public Class clsItemSetup_Add
         Get
             If _str_Where <> "" Or _str_Where.Length <> 0 Then
                 Return _str_Where
-            Else
             End If
         End Get
         Set(ByVal Value As String)
@@ -195,7 +184,6 @@ Public Class clsItemSetup_Add
         Get
             If _str_GroupBy <> "" Or _str_GroupBy.Length <> 0 Then
                 Return _str_GroupBy
-            Else
             End If
         End Get
         Set(ByVal Value As String)
@@ -208,7 +196,6 @@ Public Class clsItemSetup_Add
         Get
             If _str_OrderBy <> "" Or _str_OrderBy.Length <> 0 Then
                 Return _str_OrderBy
-            Else
             End If
         End Get
         Set(ByVal Value As String)
@@ -220,7 +207,6 @@ Public Class clsItemSetup_Add
         Get
             If _FromDate1 <> "" OrElse _FromDate1.Length <> 0 Then
                 Return _FromDate1
-            Else
             End If
         End Get
         Set(ByVal Value As String)
@@ -232,7 +218,6 @@ Public Class clsItemSetup_Add
         Get
             If _ToDate1 <> "" OrElse _ToDate1.Length <> 0 Then
                 Return _ToDate1
-            Else
             End If
         End Get
         Set(ByVal Value As String)
@@ -245,7 +230,6 @@ Public Class clsItemSetup_Add
         Get
             If _str_OrderType <> "" Or _str_OrderType.Length <> 0 Then
                 Return _str_OrderType
-            Else
             End If
         End Get
         Set(ByVal Value As String)
@@ -265,7 +249,6 @@ Public Class clsItemSetup_Add
         Get
             If _inventoryStatus <> -1000 Then
                 Return _inventoryStatus
-            Else
             End If
         End Get
         Set(ByVal Value As Integer)
